@@ -11,13 +11,13 @@ using ImageConversionService;
 using ImageConversionService.Business;
 using Serilog;
 using Serilog.Events;
-using PTG.Shared.ImageManipulation;
+using FENRIZA.Shared.ImageManipulation;
 using Microsoft.Extensions.Hosting.WindowsServices;
 using Context = Serilog.Context;
 using System.Reflection;
 using Serilog.Context;
 using System.Runtime.InteropServices;
-using PTG.Shared.Business;
+using FENRIZA.Shared.Business;
 
 namespace Benchmark.ImageConverterService
 {
@@ -52,7 +52,7 @@ namespace Benchmark.ImageConverterService
             // written by Serilog and only reaches the event log through Main.
             ImageHelper.InitializeNetStandard(Settings.TemporaryDirectory);
             PDFHelper.Initialize(PDFWorkingDirectory);
-            PTG.Shared.ImageManipulation.OCR.Initialize(OCRWorkingDirectory);
+            FENRIZA.Shared.ImageManipulation.OCR.Initialize(OCRWorkingDirectory);
 
             Log.Logger = new LoggerConfiguration()
                 .Enrich.FromLogContext()
@@ -202,8 +202,8 @@ namespace Benchmark.ImageConverterService
             }
 
             Profile._convertWordInSeperateThread = Settings.ConvertWordInSeperateThread;
-            Profile._PTG_Test_Only_DeleteTifAfterTestCycle = Settings.PTG_Test_Only_DeleteTifAfterTestCycle;
-            Profile._PTG_TestOnly_SleepSeconds_DbUpdate = Math.Abs(Settings.PTG_TestOnly_SleepSeconds_DbUpdate);
+            Profile._FENRIZA_Test_Only_DeleteTifAfterTestCycle = Settings.PTG_Test_Only_DeleteTifAfterTestCycle;
+            Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate = Math.Abs(Settings.PTG_TestOnly_SleepSeconds_DbUpdate);
             Profile._UseAsposeNotMsWordToConvert_Docf_to_Pdf = Settings.UseAsposeNotMsWordToConvert_Docf_to_Pdf;
             // These three options are read but always forced off, so configuration cannot enable
             // them.
@@ -265,10 +265,10 @@ namespace Benchmark.ImageConverterService
                 sb.AppendLine("Using UseAcrobatToConvert_PDF_to_Tif " + Profile._UseAcrobatToConvert_PDF_to_Tif.ToString());
             }
             sb.AppendLine("Using AllowMoreThanOneConverterToRun " + Settings.AllowMoreThanOneConverterToRun.ToString());
-            sb.AppendLine("Using PTG_Test_Only_DeleteTifAfterTestCycle " + Profile._PTG_Test_Only_DeleteTifAfterTestCycle.ToString());
-            sb.AppendLine("Using PTG_TestOnly_SleepSeconds_DbUpdate " + Profile._PTG_TestOnly_SleepSeconds_DbUpdate.ToString());
+            sb.AppendLine("Using PTG_Test_Only_DeleteTifAfterTestCycle " + Profile._FENRIZA_Test_Only_DeleteTifAfterTestCycle.ToString());
+            sb.AppendLine("Using PTG_TestOnly_SleepSeconds_DbUpdate " + Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate.ToString());
             sb.AppendLine("Using FileNamingRules " + Profile._FileNamingRules);
-            if (Profile._PTG_Test_Only_DeleteTifAfterTestCycle == true)
+            if (Profile._FENRIZA_Test_Only_DeleteTifAfterTestCycle == true)
             {
                 // Test-mode tif deletion is honoured only when the catalog text contains
                 // "courtdev". Otherwise the deletion and the sleep setting are both switched off.
@@ -279,8 +279,8 @@ namespace Benchmark.ImageConverterService
                 }
                 else
                 {
-                    Profile._PTG_Test_Only_DeleteTifAfterTestCycle = false;
-                    Profile._PTG_TestOnly_SleepSeconds_DbUpdate = 0;
+                    Profile._FENRIZA_Test_Only_DeleteTifAfterTestCycle = false;
+                    Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate = 0;
                     sb.AppendLine("Setting _PTG_Test_Only_DeleteTifAfterTestCycle is only valid for '=CourtDev* catalogs.");
                     sb.AppendLine("_PTG_Test_Only_DeleteTifAfterTestCycle value was set to false.");
                 }                
@@ -368,15 +368,15 @@ namespace Benchmark.ImageConverterService
                     _hostApplicationLifetime.StopApplication();
                     return false;
                 }
-                if (Profile._PTG_Test_Only_DeleteTifAfterTestCycle == true)
+                if (Profile._FENRIZA_Test_Only_DeleteTifAfterTestCycle == true)
                 {
                     // Tifs recorded by the previous test cycle are deleted before the next
                     // conversion runs.
-                    foreach (string a in Profile._PTG_Test_Tifs_To_Delete)
+                    foreach (string a in Profile._FENRIZA_Test_Tifs_To_Delete)
                     {
                         DeleteFilesWhenAvailable.DeleteFile(a);
                     }
-                    Profile._PTG_Test_Tifs_To_Delete.Clear();
+                    Profile._FENRIZA_Test_Tifs_To_Delete.Clear();
                 }
                 // The pass counts as work done only when ConvertFiles reports more than zero. An
                 // exception is logged and treated as no work, so the loop waits a minute.
