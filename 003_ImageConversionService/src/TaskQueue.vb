@@ -34,10 +34,10 @@ Public Class TaskQueue
             result.Result = Await task
         Catch ex As Exception
             result.Exception = ex
-            TaskError(result, log)
+            TaskError.Invoke(result, log)
         Finally
             ' raise the task complete
-            TaskComplete(result)
+            TaskComplete.Invoke(result)
             semaphore.Release()
 
             ' remove this completed task

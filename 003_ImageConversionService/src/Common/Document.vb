@@ -1,7 +1,7 @@
 Imports System.IO
 Imports ImageConversionService.Common
 Imports Newtonsoft.Json
-Imports PTGCSLib
+Imports FENRIZA
 Namespace Common
 ''' <summary>
 ''' Adds no members of its own; it only gives a list of cDocument its own type name.
@@ -331,7 +331,7 @@ Public Class cDocument
     End Function
 #Region "Clone Methods"
     Public Overloads Sub CopyTo(ByVal document As cDocument)
-        SetProperties(Me.GetType.GetProperties(Reflection.BindingFlags.SetProperty), Me, document)
+        SetProperties(Me.GetType.GetProperties().Where(Function(p) p.CanWrite).ToArray, Me, document)
     End Sub
     ''' <summary>
     ''' Copies each given property's value from fromRecord onto toRecord. Arrays and other reference
