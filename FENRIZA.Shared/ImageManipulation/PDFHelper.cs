@@ -147,6 +147,8 @@ namespace FENRIZA.Shared.ImageManipulation
             string output = Path.Combine(_workingDirectory, Guid.NewGuid().ToString("N") + ".pdf");
             try
             {
+                // The service clears the working folder after every pass, so it is made again here.
+                Directory.CreateDirectory(_workingDirectory);
                 File.WriteAllBytes(input, pdf);
                 StringBuilder arguments = new StringBuilder("-q -dSAFER -dBATCH -dNOPAUSE -sDEVICE=pdfwrite");
                 arguments.Append(preserveColor ? " -sColorConversionStrategy=RGB" : " -sColorConversionStrategy=Gray -sProcessColorModel=DeviceGray");

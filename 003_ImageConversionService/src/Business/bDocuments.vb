@@ -1143,7 +1143,7 @@ Public NotInheritable Class bDocuments
     ''' file exists and is removed afterwards. The source is deleted only when at least one page was
     ''' built.
     ''' </summary>
-    Private Function ConvertPdfToTiff(d As Common.cDocument, deleteSourceFile As Boolean, debugMode As Boolean, fileMayBeCorrupt As Boolean, _log As String, originalDocumentFullPath As Object) As Boolean
+    Private Function ConvertPdfToTiff(d As Common.cDocument, deleteSourceFile As Boolean, debugMode As Boolean, ByRef fileMayBeCorrupt As Boolean, _log As String, originalDocumentFullPath As Object) As Boolean
         Dim timer As Stopwatch = Nothing
         Dim pdfMaker As New PDF(TempFilePath)
 
@@ -1192,6 +1192,7 @@ Public NotInheritable Class bDocuments
         ' Loops until the generated path is free or an exception ends it. Each pass asks
         ' ModifyFileOutputPath for a share and path for the current ID and page.
         Do
+            isSuccesful = True
             Dim dData As New Data.dDocuments(connectionstring)
             dData.ModifyFileOutputPath(Profile._UseStoreProcedureForName, idOfNextDocument, dSourceDocument, page, NewShare, newPath)
             doc.DocumentPath = newPath
@@ -1223,10 +1224,6 @@ Public NotInheritable Class bDocuments
                 Dim dDataA As New Data.dDocuments(connectionstring)
                 idOfNextDocument = dDataA.GetNextDocumentID
                 doc.DocumentID = idOfNextDocument
-                ' The retry also writes the new ID into the source document, so code that later
-                ' reads d.DocumentID in this run, such as DeleteImage and the success fields, gets
-                ' the new value.
-                dSourceDocument.DocumentID = idOfNextDocument
             End If
         Loop While Not isSuccesful
         Return isSuccesful
