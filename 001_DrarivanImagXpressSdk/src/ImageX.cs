@@ -305,11 +305,14 @@ namespace Drarivan.ImagXpressSdk
 		}//end:Workspace property
 		#region Event/Notifications
 		/// <summary>
-		/// Raised by the worker whenever the native image or its undo copy changes size.
+		/// Raised by the worker whenever the native image or its undo copy changes; the view showing
+		/// the image repaints when AutoInvalidate is on.
 		/// </summary>
 		private void OnImageChanged(long newImageSize, long newUndoImageSize)
 		{
 			SetUnmanagedMemorySize(newImageSize + newUndoImageSize);
+			if (_autoInvalidate && _currentView != null)
+				_currentView.Invalidate();
 			GC.KeepAlive(this);
 		}//end:OnImageChanged
 
