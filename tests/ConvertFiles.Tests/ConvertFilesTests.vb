@@ -1,6 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.Diagnostics
-Imports System.IO.Compression
 Imports System.Threading
 Imports PdfSharp.Pdf.IO
 
@@ -161,16 +160,7 @@ Public Class ConvertFilesTests
     <Fact>
     Public Sub WordFileBecomesPdfAndIsConvertedOnTheNextPass()
         Dim docx As String = _share & "40.docf"
-        Using zip As ZipArchive = ZipFile.Open(docx, ZipArchiveMode.Create)
-            For Each part In {
-                ("[Content_Types].xml", "<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"),
-                ("_rels/.rels", "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>"),
-                ("word/document.xml", "<w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>Order of the court</w:t></w:r></w:p></w:body></w:document>")}
-                Using w As New StreamWriter(zip.CreateEntry(part.Item1).Open())
-                    w.Write(part.Item2)
-                End Using
-            Next
-        End Using
+        SqlStandIn.WriteWordFile(docx)
         AddRow(40, "40.docf", "docf", 1)
         AddRow(40, Gs("40-2.pdf", "pdfwrite", "Two"), "pdf", 2)
 

@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports System.IO.Compression
 Imports System.Threading
 
 Public Class ImageConversionServiceTests
@@ -204,16 +203,7 @@ Public Class ImageConversionServiceTests
     <Fact>
     Public Sub WordFileBecomesPdfAndRecordFollows()
         Dim docf As String = Path.Combine(_db.Folder, "word\order.docf")
-        Using zip As ZipArchive = ZipFile.Open(docf, ZipArchiveMode.Create)
-            For Each part In {
-                ("[Content_Types].xml", "<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"),
-                ("_rels/.rels", "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>"),
-                ("word/document.xml", "<w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>Order of the court</w:t></w:r></w:p></w:body></w:document>")}
-                Using w As New StreamWriter(zip.CreateEntry(part.Item1).Open())
-                    w.Write(part.Item2)
-                End Using
-            Next
-        End Using
+        SqlStandIn.WriteWordFile(docf)
         Dim id As Integer = AddRow(40, "word\order.docf", "docf")
         Assert.Equal("", BackGroundThreadForMsWord.ProcessWork(id, docf, "word\order.docf", _db.ConnectionString, True))
         Dim pdf As Byte() = File.ReadAllBytes(Path.Combine(_db.Folder, "word\order.pdf"))
