@@ -392,14 +392,17 @@ namespace Drarivan.ImagXpressSdk
 			}
 			else
 			{
+				// The turned area's pixels are copied in: a SourceCopy draw clears the rest under libgdiplus.
 				bitmap = Editable(b.bitmap);
+				int[] px = Read(bitmap);
 				using (Bitmap part = bitmap.Clone(a, bitmap.PixelFormat))
-				using (Graphics g = Graphics.FromImage(bitmap))
 				{
 					part.RotateFlip(turn);
-					g.CompositingMode = CompositingMode.SourceCopy;
-					g.DrawImage(part, a);
+					int[] turned = Read(part);
+					for (int y = 0; y < a.Height; y++)
+						Array.Copy(turned, y * a.Width, px, (a.Y + y) * bitmap.Width + a.X, a.Width);
 				}
+				Write(bitmap, px);
 			}
 			return Done(b, p, bitmap);
 		}
@@ -495,18 +498,19 @@ namespace Drarivan.ImagXpressSdk
 			if (r != Result.Success) return r;
 			Bitmap bitmap = Editable(b.bitmap);
 			Rectangle a = p.areaEnabled ? p.area : new Rectangle(Point.Empty, bitmap.Size);
+			Rectangle clip = Rectangle.Intersect(a, new Rectangle(Point.Empty, bitmap.Size));
+			int[] px = Read(bitmap), t;
 			using (Bitmap tile = new Bitmap(tileSize.Width, tileSize.Height, PixelFormat.Format32bppArgb))
-			using (Graphics g = Graphics.FromImage(bitmap))
 			{
-				using (Graphics t = Graphics.FromImage(tile))
-					Draw(t, b.bitmap, new Rectangle(Point.Empty, tileSize));
-				g.CompositingMode = CompositingMode.SourceCopy;
-				g.SetClip(a);
-				for (int y = a.Y; y < a.Bottom; y += tileSize.Height)
-					for (int x = a.X; x < a.Right; x += tileSize.Width)
-						g.DrawImageUnscaled(tile, x, y);
+				using (Graphics g = Graphics.FromImage(tile))
+					Draw(g, b.bitmap, new Rectangle(Point.Empty, tileSize));
+				t = Read(tile);
 			}
-			return Done(b, p, bitmap);
+			// Each pixel of the area takes the tile's pixel at its place, as SourceCopy draws would.
+			for (int y = clip.Y; y < clip.Bottom; y++)
+				for (int x = clip.X; x < clip.Right; x++)
+					px[y * bitmap.Width + x] = t[(y - a.Y) % tileSize.Height * tileSize.Width + (x - a.X) % tileSize.Width];
+			return Done(b, p, Write(bitmap, px));
 		}
 
 		/// <summary>

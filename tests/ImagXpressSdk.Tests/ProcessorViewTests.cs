@@ -80,6 +80,7 @@ public class ProcessorViewTests : IDisposable
 	{
 		Run(p => p.Flip(), i => Is(Color.Red, At(i, 0, 5)));
 		Run(p => p.Mirror(), i => Is(Color.Red, At(i, 7, 0)));
+		Run(p => { p.SetArea(new RectangleF(0, 0, 8, 3)); p.Mirror(); }, i => { Is(Color.Red, At(i, 7, 0)); Is(Color.Blue, At(i, 0, 0)); Is(Color.Blue, At(i, 0, 5)); });
 		Run(p => p.Rotate(90), i => Assert.Equal(new Size(6, 8), new Size(i.Width, i.Height)));
 		Run(p => p.Rotate(45), i => Assert.Equal(new Size(10, 10), new Size(i.Width, i.Height)));
 		Run(p => p.Crop(new Rectangle(2, 1, 4, 3)), i => { Assert.Equal(new Size(4, 3), new Size(i.Width, i.Height)); Is(Color.Blue, At(i, 3, 2)); });
@@ -87,7 +88,7 @@ public class ProcessorViewTests : IDisposable
 		Run(p => p.ColorDepth(1, default(PaletteType), default(DitherType)), i => { Assert.Equal(1, i.ImageXData.BitsPerPixel); Is(Color.Black, At(i, 0, 0)); });
 		Run(p => p.ColorDepth(8, default(PaletteType), default(DitherType)), i => { Assert.Equal(8, i.ImageXData.BitsPerPixel); Is(Color.Red, At(i, 0, 0)); });
 		Run(p => p.Binarize(default(BinarizeMode), 10, 20, 0, 1, 0, 0, default(BinarizeBlur)), i => { Assert.Equal(1, i.ImageXData.BitsPerPixel); Is(Color.White, At(i, 0, 0)); });
-		Run(p => p.Tile(new Size(4, 3)), i => { Is(Color.Red, At(i, 4, 3)); Is(Color.Blue, At(i, 7, 5)); });
+		Run(p => p.Tile(new Size(4, 3)), i => { Is(Color.Red, At(i, 0, 0)); Is(Color.Red, At(i, 4, 3)); Is(Color.Blue, At(i, 7, 5)); });
 		using (ImageX white = new ImageX(ix, 2, 2, 24, Color.White))
 		{
 			ImageX source = white;
