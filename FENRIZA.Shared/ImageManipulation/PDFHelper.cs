@@ -168,7 +168,8 @@ namespace FENRIZA.Shared.ImageManipulation
                 {
                     string messages = process.StandardOutput.ReadToEnd() + process.StandardError.ReadToEnd();
                     process.WaitForExit();
-                    if (process.ExitCode != 0 || !File.Exists(output))
+                    // An input Ghostscript can't open still exits 0 with a blank page; it says so.
+                    if (process.ExitCode != 0 || !File.Exists(output) || messages.Contains("Couldn't initialise file"))
                     {
                         throw new InvalidOperationException("Ghostscript could not convert the PDF: " + messages);
                     }

@@ -36,4 +36,12 @@ Public Class PDFHelperTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PDFToPDFA_ThrowsOnAPdfGhostscriptCannotRead()
+        PDFHelper.Initialize(IO.Path.Combine(NewFolder(), "PDF"))
+        Dim garbage = Text.Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & New String("x"c, 2700))
+
+        Assert.Throws(Of InvalidOperationException)(Function() PDFHelper.PDFToPDFA(garbage, True, False))
+    End Sub
+
 End Class
