@@ -87,9 +87,9 @@ Public Class ConvertFilesTests
 
         ' The PDF's two pages take its place as pages 2 and 3 and the page after it moves to 4.
         Dim made = Values(Of Integer)("SELECT DocumentID FROM tblDocument WHERE SourceTableID = 10 AND DocumentID > @pdf AND DocumentPath LIKE 'tblCaseDocket%' ORDER BY PageSequence", New With {pdf})
-        Assert.Equal({"10|before.tif|tif|1", "-10|10.pdf|*pdf|2", $"10|tblCaseDocket\10\{made(0)}_2.tif|tif|2", $"10|tblCaseDocket\10\{made(1)}_3.tif|tif|3", "10|after.tif|tif|4"}, Rows(10))
-        For Each page In {$"{made(0)}_2", $"{made(1)}_3"}
-            Assert.Equal("II*", Text.Encoding.ASCII.GetString(File.ReadAllBytes($"{_share}tblCaseDocket\10\{page}.tif"), 0, 3))
+        Assert.Equal({"10|before.tif|tif|1", "-10|10.pdf|*pdf|2", $"10|tblCaseDocket/10/{made(0)}-2.tif|tif|2", $"10|tblCaseDocket/10/{made(1)}-3.tif|tif|3", "10|after.tif|tif|4"}, Rows(10))
+        For Each page In {$"{made(0)}-2", $"{made(1)}-3"}
+            Assert.Equal("II*", Text.Encoding.ASCII.GetString(File.ReadAllBytes($"{_share}tblCaseDocket/10/{page}.tif"), 0, 3))
         Next
         Assert.False(File.Exists(_share & "10.pdf"))
         Assert.Equal(0, Values(Of Integer)("SELECT DocumentCount FROM tblCaseDocket").Single)
@@ -101,22 +101,24 @@ Public Class ConvertFilesTests
         ' Standard: the page takes the next id and its name; the PDF row is the one backed up.
         AddRow(11, Gs("11.pdf", "pdfwrite", "One"), "pdf")
         Dim reserved As Integer = New Data.dDocuments(_db.ConnectionString).WhatIsNextDocumentID + 1
-        File.WriteAllText($"{_share}tblCaseDocket\11\{reserved}_1.tif", "taken")
+        Directory.CreateDirectory(_share & "tblCaseDocket/11")
+        File.WriteAllText($"{_share}tblCaseDocket/11/{reserved}-1.tif", "taken")
         Assert.Equal(1, Convert())
-        Assert.Equal({"-11|11.pdf|*pdf|1", $"11|tblCaseDocket\11\{reserved + 1}_1.tif|tif|1"}, Rows(11))
+        Assert.Equal({"-11|11.pdf|*pdf|1", $"11|tblCaseDocket/11/{reserved + 1}-1.tif|tif|1"}, Rows(11))
         Assert.Equal(0, Convert())
 
-        ' bratador: the page keeps its id and the name is numbered on (a stem that is no number counts from 0).
+        ' bratador: the page keeps its id and the number before the name's '-' is counted on.
         Profile._FileNamingRules = "bratador"
         AddRow(12, Gs("12.pdf", "pdfwrite", "One"), "pdf")
         reserved = New Data.dDocuments(_db.ConnectionString).WhatIsNextDocumentID + 1
-        Dim taken As String = $"tblCaseDocket\12\{reserved}_1.tif"
+        Dim taken As String = $"tblCaseDocket/12/{reserved}-1.tif"
+        Directory.CreateDirectory(_share & "tblCaseDocket/12")
         File.WriteAllText(_share & taken, "taken")
         Assert.Equal(1, Convert())
-        Dim renamed As String = New String("0"c, taken.Length - 1) & "1-00.???"
+        Dim renamed As String = $"tblCaseDocket/12/{reserved + 1}-1.tif"
         Assert.Equal({"-12|12.pdf|*pdf|1", $"12|{renamed}|tif|1"}, Rows(12))
         Assert.Equal(reserved, Values(Of Integer)("SELECT DocumentID FROM tblDocument WHERE SourceTableID = 12").Single)
-        Assert.True(File.Exists(_share & renamed))
+        Assert.Equal("II*", Text.Encoding.ASCII.GetString(File.ReadAllBytes(_share & renamed), 0, 3))
         Assert.Equal("taken", File.ReadAllText(_share & taken))
     End Sub
 

@@ -13,7 +13,7 @@ Public Class ImageConversionServiceTests
 
     Private Function AddRow(sourceId As Integer, path As String, ext As String, Optional page As Integer = 1) As Integer
         Using c As New SqlConnection(_db.ConnectionString)
-            Return c.Query(Of Integer)("INSERT INTO tblDocument (SourceTableName, SourceTableID, DocumentShare, DocumentPath, DocumentExtension, DocumentSequence, PageSequence, OriginalDocumentShare, OriginalDocumentPath, OriginalDocumentExtension) VALUES ('tblCaseDocket', @sourceId, @share, @path, @ext, 1, @page, '', '', ''); Select @@IDENTITY", New With {sourceId, .share = _db.Folder, path, ext, page}).First
+            Return c.Query(Of Integer)("INSERT INTO tblDocument (SourceTableName, SourceTableID, DocumentShare, DocumentPath, DocumentExtension, DocumentSequence, PageSequence) VALUES ('tblCaseDocket', @sourceId, @share, @path, @ext, 1, @page); Select @@IDENTITY", New With {sourceId, .share = _db.Folder, path, ext, page}).First
         End Using
     End Function
 

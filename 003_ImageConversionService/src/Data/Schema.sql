@@ -2,17 +2,17 @@
 -- new database file; a real SQL Server takes it too.
 CREATE TABLE tblDocument (
     DocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    SourceTableName nvarchar(100) NULL,
+    SourceTableName nvarchar(100) NULL DEFAULT '',
     SourceTableID int NOT NULL DEFAULT 0,
-    DocumentShare nvarchar(1000) NULL,
-    DocumentPath nvarchar(2500) NULL,
-    DocumentExtension nvarchar(50) NULL,
+    DocumentShare nvarchar(1000) NULL DEFAULT '',
+    DocumentPath nvarchar(2500) NULL DEFAULT '',
+    DocumentExtension nvarchar(50) NULL DEFAULT '',
     DocumentImage varbinary(max) NULL,
     DocumentSequence int NOT NULL DEFAULT 0,
     PageSequence int NOT NULL DEFAULT 0,
-    OriginalDocumentShare nvarchar(1000) NULL,
-    OriginalDocumentPath nvarchar(2500) NULL,
-    OriginalDocumentExtension nvarchar(50) NULL,
+    OriginalDocumentShare nvarchar(1000) NULL DEFAULT '',
+    OriginalDocumentPath nvarchar(2500) NULL DEFAULT '',
+    OriginalDocumentExtension nvarchar(50) NULL DEFAULT '',
     OriginalDocumentImage varbinary(max) NULL,
     eRecordID int NULL,
     Conformance nvarchar(50) NULL,
@@ -66,7 +66,8 @@ GO
 
 -- Gives the share and the file name for one page image of a document. The share is the tblsetting
 -- row ImageUNC (NULL while that row is missing); the file name, relative to it, is
--- SourceTableName\SourceTableID\DocumentID_PageNumber.DocumentExtension.
+-- SourceTableName/SourceTableID/DocumentID-PageNumber.DocumentExtension. The '-' before the page
+-- number is what the bratador naming rule keeps when it renumbers a name on a clash.
 CREATE PROCEDURE SetImagePath
     @SourceTableName nvarchar(100),
     @SourceTableID int,
@@ -80,6 +81,6 @@ AS
 BEGIN
     SET NOCOUNT ON;
     SELECT @ImageUNC = settingvalue FROM tblsetting WHERE settingkey = 'ImageUNC';
-    SET @FileName = @SourceTableName + '\' + CAST(@SourceTableID AS nvarchar(20)) + '\' + CAST(@DocumentID AS nvarchar(20)) + '_' + CAST(@PageNumber AS nvarchar(20)) + '.' + @DocumentExtension;
+    SET @FileName = @SourceTableName + '/' + CAST(@SourceTableID AS nvarchar(20)) + '/' + CAST(@DocumentID AS nvarchar(20)) + '-' + CAST(@PageNumber AS nvarchar(20)) + '.' + @DocumentExtension;
 END
 GO
