@@ -21,7 +21,9 @@ Public Class TaskQueue
         task As Task(Of Integer)
     ) As Task
         ' register this queue item
-        Tasks.Add(task)
+        SyncLock Tasks
+            Tasks.Add(task)
+        End SyncLock
 
         ' wait to reserve an available slot
         Await semaphore.WaitAsync()
@@ -41,7 +43,9 @@ Public Class TaskQueue
             semaphore.Release()
 
             ' remove this completed task
-            Tasks.Remove(task)
+            SyncLock Tasks
+                Tasks.Remove(task)
+            End SyncLock
         End Try
     End Function
 

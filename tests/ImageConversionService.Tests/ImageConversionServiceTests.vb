@@ -198,6 +198,18 @@ Public Class ImageConversionServiceTests
         Await queue.WaitForAll()
         Assert.Equal("2|5", $"{most}|{completed}")
         Assert.Equal({"5 log5 InvalidOperationException"}, errors)
+
+        ' Jobs that end at the same moment leave the queue empty, so WaitForAll returns at once.
+        queue = New TaskQueue(8) With {.TaskComplete = Sub(p) Return, .TaskError = Sub(p, log) Return}
+        For round As Integer = 1 To 2000
+            Using gate As New ManualResetEventSlim
+                Dim pending = Enumerable.Range(1, 8).Select(Function(i) queue.Enqueue(New cDocument, "", New Task(Of Integer)(Function() If(gate.Wait(1000), 1, 0)))).ToList
+                gate.Set()
+                Await Task.WhenAll(pending)
+            End Using
+            Dim waiting As Task = queue.WaitForAll()
+            Assert.Same(waiting, Await Task.WhenAny(waiting, Task.Delay(1000)))
+        Next
     End Function
 
     <Fact>
