@@ -109,8 +109,7 @@ namespace Drarivan.ImagXpressSdk
 			menuItemDither.Checked = iv.Dithered;
 			menuItemAntialias.Checked = iv.Antialias;
 			menuItemSmooth.Checked = iv.Smoothing;
-			if (menuItemImageInfo.Enabled)
-				menuItemImageInfo.Enabled = (iv.Image != null);
+			menuItemImageInfo.Enabled = (iv.Image != null);
 		}
 
 		private void menuItemDither_Click(object sender, System.EventArgs e)

@@ -1160,8 +1160,14 @@ namespace Drarivan.ImagXpressSdk
 			else
 			{
 				IntPtr hBitmap = bitmap.GetHbitmap();
-				newImage = ImageX.FromHbitmap(imagXpress, hBitmap, IntPtr.Zero);
-				ImageX.DisposeHbitmap(hBitmap);
+				try
+				{
+					newImage = ImageX.FromHbitmap(imagXpress, hBitmap, IntPtr.Zero);
+				}
+				finally
+				{
+					ImageX.DisposeHbitmap(hBitmap);
+				}
 			}
 			newImage.Resolution.Units = GraphicsUnit.Inch;
 			newImage.Resolution.Dimensions = new SizeF(bitmap.HorizontalResolution, bitmap.VerticalResolution);
@@ -1531,8 +1537,8 @@ namespace Drarivan.ImagXpressSdk
 				throw new ImageXException("No current Graphics object.");
 
 			// With update set, the drawn bitmap replaces the image through an HBITMAP, which is
-			// freed once the worker has taken it. The working bitmap and Graphics are disposed in
-			// both cases.
+			// freed once the worker has taken or rejected it. The working bitmap and Graphics are
+			// disposed in both cases, and also when the worker rejects the bitmap.
 			if (update)
 			{
 				IntPtr hBitmap = _currentGraphicsBitmap.GetHbitmap();
@@ -1540,7 +1546,11 @@ namespace Drarivan.ImagXpressSdk
 
 				Result result = WorkerImports.IX_SetHBitmap(_imagePointer, hBitmap, hPalette);
 				if (result != Result.ErrorNone)
+				{
+					DisposeHbitmap(hBitmap);
+					ReleaseGraphics(false);
 					ErrorHandler.HandleError(this, result);
+				}
 
 				// Restore the Resolution information - this is necessary to be able to
 				//  distinguish between a dimension of (12,12) and (12,24)
@@ -2111,7 +2121,8 @@ namespace Drarivan.ImagXpressSdk
 		public static ImageXTagCollection GetTags(ImagXpress imagXpress, string filename, int pageNumber)
 		{
 			// The tags are read into a temporary image and handed back. Setting Tags to null
-			// afterwards detaches them from that image without marking anything for saving.
+			// afterwards detaches them from that image without marking anything for saving, so
+			// disposing the image leaves them intact.
 			ImageX newImage;
 			ImageXTagCollection tags;
 			try
@@ -2128,6 +2139,7 @@ namespace Drarivan.ImagXpressSdk
 			
 			tags = newImage.Tags;
 			newImage.Tags = null;
+			newImage.Dispose();
 			
 			return tags;			
 		}
@@ -2150,6 +2162,7 @@ namespace Drarivan.ImagXpressSdk
 				newImage.Tags = tagCollection;
 				newImage.SetWorkerTags();
 				Result result = WorkerImports.IX_MetaSetPicList(newImage._imagePointer, filename, pageNumber);
+				newImage.Dispose();
 				if (result != Result.ErrorNone)
 					ErrorHandler.HandleError(typeof(ImageX), result);
 			}
@@ -2196,7 +2209,7 @@ namespace Drarivan.ImagXpressSdk
 
 		/// <summary>
 		/// Reads tags at levels 0 through 4 into a new collection. If no tag is found at level 0,
-		/// the collection is set to null.
+		/// the collection is set to null, and made anew once a tag is found at a higher level.
 		/// </summary>
 		internal void FetchTagsFromCurrentImage(ImageX image)
 		{
@@ -2219,6 +2232,8 @@ namespace Drarivan.ImagXpressSdk
 					int tagNumber = WorkerImports.IX_GetTagNumber(image._imagePointer);
 					TagTypes type = (TagTypes) WorkerImports.IX_GetTagType(image._imagePointer);
 					WorkerImports.IX_GetTagDataPtr(image._imagePointer, out data);
+					if (_tags == null)
+						_tags = new ImageXTagCollection();
 					_tags.NewAdd(new ImageXTag(tagNumber, i, data, type));
 					result = WorkerImports.IX_NextTag(image._imagePointer);
 				}

@@ -48,7 +48,7 @@ public class InternetOptions
 
 	private void FillData()
 	{
-		Uri address = _proxySettings.Address;
+		Uri address = (_proxySettings != null) ? _proxySettings.Address : null;
         _data.proxyServer = (address != null) ? address.Authority : string.Empty;
 
 		// Setting NetworkCredentials to null clears the user name and password rather than keeping

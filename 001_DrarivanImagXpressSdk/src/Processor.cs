@@ -1864,7 +1864,12 @@ namespace Drarivan.ImagXpressSdk
             {
                 // Works on a copy so that closing and flattening never change the caller's path,
                 // and the caller may dispose theirs.
-                this._region = new GraphicsPath(region.PathPoints, region.PathTypes);
+                // The old copy is disposed only after the new one is made from region, which is
+                // that old copy when InitialUpdateProperties replays it.
+                GraphicsPath copy = new GraphicsPath(region.PathPoints, region.PathTypes);
+                if (this._region != null)
+                    this._region.Dispose();
+                this._region = copy;
                 this._region.CloseFigure();
                 this._region.Flatten();
 

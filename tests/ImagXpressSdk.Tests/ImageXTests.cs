@@ -348,5 +348,7 @@ public class ImageXTests : IDisposable
 		options.NetworkCredentials = null;
 		Assert.Equal(new[] { "", "" }, new[] { options.Data.userName, options.Data.password });
 		Assert.Equal(FtpMode.Passive, options.Data.ftpMode);
+		options.ProxySettings = null;
+		Assert.Equal("", options.Data.proxyServer);
 	}
 }

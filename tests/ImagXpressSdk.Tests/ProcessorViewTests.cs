@@ -209,6 +209,9 @@ public class ProcessorViewTests : IDisposable
 			view.Image = null;
 			Popup(menu);
 			Assert.False(menu.MenuItems[5].Enabled);
+			view.Image = image;
+			Popup(menu);
+			Assert.True(menu.MenuItems[5].Enabled);
 		}
 	}
 
