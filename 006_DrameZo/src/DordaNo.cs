@@ -73,7 +73,8 @@ namespace DrameZo
                     stringRecipients += System.Environment.NewLine;
                     stringRecipients += recipient;
                 }
-                outlookMessage.TextBody = this.SSLemailBody;
+                outlookMessage.TextBody = stringRecipients;
+                outlookMessage.TextBody += this.SSLemailBody;
             }
 
             if (this.SSLemailAttachment != null)

@@ -73,6 +73,22 @@ public class DordaNoTests
     }
 
     [Fact]
+    public async Task SendEmailToOneAddress_PlainTextAlsoListsRecipients()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 0);
+        listener.Start();
+        var received = ReceiveOneMessage(listener);
+        var mailer = Mailer(((IPEndPoint)listener.LocalEndpoint).Port);
+        mailer.SSLemailBodyIsHtml = false;
+
+        Assert.True(mailer.SendEmailToOneAddress("judge@example.org", new StringCollection { "judge@example.org", "clerk@example.org" }));
+
+        var message = await received;
+        listener.Stop();
+        Assert.Equal("Recipients:\njudge@example.org\nclerk@example.org Converted.", message.TextBody.ReplaceLineEndings("\n").TrimEnd());
+    }
+
+    [Fact]
     public void SendEmailToOneAddress_NothingListening_RetriesThenThrows()
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);
