@@ -27,22 +27,24 @@ Public Class ManageDocumentsInError
 	Public Shared ReadOnly Property InErrorIds As List(Of Integer)
 		Get
 			' Union makes an id held in both lists appear once.
-			Return _docsInError.Keys.Union(_docsThatCanNotBeProcessedEver.Keys).ToList
+			SyncLock _Locker
+				Return _docsInError.Keys.Union(_docsThatCanNotBeProcessedEver.Keys).ToList
+			End SyncLock
 		End Get
 	End Property
 	Public Shared Sub Init(iWorkToDo As Integer)
 		' The retry list is cleared only when there is no work left. The never-process list
 		' survives this.
 		If iWorkToDo = 0 Then
-			_docsInError.Clear()
+			SyncLock _Locker
+				_docsInError.Clear()
+			End SyncLock
 		End If
 
 	End Sub
 	Public Shared Sub Add(documentId As Integer, PathAndFileName As String)
-		' The check outside the lock is a quick exit. The repeat inside the lock stops
-		' Dictionary.Add from throwing on a duplicate key. A duplicate keeps the first path and
-		' counter.
-		If _docsInError.ContainsKey(documentId) Then Exit Sub
+		' The check inside the lock stops Dictionary.Add from throwing on a duplicate key. A
+		' duplicate keeps the first path and counter.
 		Dim iDicValue As DicValue
 
 		iDicValue = New DicValue With {
@@ -57,15 +59,19 @@ Public Class ManageDocumentsInError
 	Public Shared Function DocumentIdInError() As String
 		Dim sb As New StringBuilder
 		sb.AppendLine("Documents in error and waiting for auto retry.")
-		For Each v As DicValue In _docsInError.Values
-			sb.AppendLine($"[DocumentID]={v._documentId} [Path]={v._PathAndFile}")
-		Next
+		SyncLock _Locker
+			For Each v As DicValue In _docsInError.Values
+				sb.AppendLine($"[DocumentID]={v._documentId} [Path]={v._PathAndFile}")
+			Next
+		End SyncLock
 		Return sb.ToString
 	End Function
 	Public Shared Sub Reset()
 		' Unlike Init, this also clears the never-process list.
-		_docsInError.Clear()
-		_docsThatCanNotBeProcessedEver.Clear()
+		SyncLock _Locker
+			_docsInError.Clear()
+			_docsThatCanNotBeProcessedEver.Clear()
+		End SyncLock
 	End Sub
 
 	Public Shared Function Message() As String

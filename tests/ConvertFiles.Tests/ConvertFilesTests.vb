@@ -31,14 +31,15 @@ Public Class ConvertFilesTests
         Profile._ColorColorBitsPerChannel = 1
         Profile._MarkCorruptFileWith_ErrCorrupt = True
         Profile._OCRTiff = False
+        Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate = 0
         Profile._tempFolder = _temp
         Profile._CustomSelectStatementForQry = File.ReadAllText("CustomSelect.sql")
     End Sub
 
-    Private Function Convert(Optional deleteOriginal As Boolean = False, Optional connectionString As String = Nothing) As Integer
+    Private Function Convert(Optional deleteOriginal As Boolean = False, Optional connectionString As String = Nothing, Optional storeInDb As Boolean = False) As Integer
         Dim b As New bDocuments
         AddHandler b.WriteLogEntry, Sub(type, category, message) _log.Enqueue(category & " " & message)
-        Return b.ConvertFiles(If(connectionString, _db.ConnectionString), False, deleteOriginal, False, Path.Combine(_temp, "debug"), _temp, "test")
+        Return b.ConvertFiles(If(connectionString, _db.ConnectionString), storeInDb, deleteOriginal, False, Path.Combine(_temp, "debug"), _temp, "test")
     End Function
 
     Private Sub Exec(sql As String, Optional params As Object = Nothing)
@@ -94,6 +95,46 @@ Public Class ConvertFilesTests
         Assert.False(File.Exists(_share & "10.pdf"))
         Assert.Equal(0, Values(Of Integer)("SELECT DocumentCount FROM tblCaseDocket").Single)
         Assert.Equal(0, Convert())
+    End Sub
+
+    <Fact>
+    Public Sub TiffModeConvertsSeveralPdfsSideBySide()
+        ' Records 61 to 63 hold two-page PDFs, converted on all cores in one pass; each page's save
+        ' takes a second, so the conversions overlap.
+        For source As Integer = 61 To 63
+            AddRow(source, Gs($"{source}.pdf", "pdfwrite", "One", "Two"), "pdf")
+        Next
+        Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate = 1
+        Assert.Equal(3, Convert())
+        For source As Integer = 61 To 63
+            Dim rowsNow = Rows(source).Select(Function(r) r.Split("|"c)).ToList
+            Assert.Equal({$"-{source}|*pdf|1", $"{source}|tif|1", $"{source}|tif|2"}, rowsNow.Select(Function(f) $"{f(0)}|{f(2)}|{f(3)}"))
+            Assert.All(rowsNow.Skip(1), Sub(f) Assert.True(File.Exists(_share & f(1))))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TiffModeStoresPagesInTheDatabase()
+        Dim pdf As Integer = AddRow(70, Gs("70.pdf", "pdfwrite", "One", "Two"), "pdf")
+        Assert.Equal(1, Convert(storeInDb:=True))
+        ' Each page's TIFF is in its record, and the PDF's record is gone.
+        Dim images = Values(Of Byte())("SELECT DocumentImage FROM tblDocument WHERE SourceTableID = 70 ORDER BY PageSequence")
+        Assert.Equal(2, images.Count)
+        Assert.All(images, Sub(b) Assert.Equal("II*", Text.Encoding.ASCII.GetString(b, 0, 3)))
+        Assert.Empty(Values(Of Integer)("SELECT DocumentID FROM tblDocument WHERE DocumentID = @pdf", New With {pdf}))
+    End Sub
+
+    <Fact>
+    Public Sub TiffModeKeepsTheSourceWhenAPageIsNotSaved()
+        ' The second page's record can't be written, so the PDF is neither backed up nor deleted.
+        Using c As New Microsoft.Data.Sqlite.SqliteConnection($"Data Source={Path.Combine(_db.Folder, "db.sqlite")}")
+            c.Execute("CREATE TRIGGER page_two_fails BEFORE UPDATE ON tblDocument WHEN NEW.PageSequence = 2 AND NEW.DocumentExtension = 'tif' BEGIN SELECT RAISE(IGNORE); END")
+            AddRow(80, Gs("80.pdf", "pdfwrite", "One", "Two"), "pdf")
+            Convert(deleteOriginal:=True)
+            c.Execute("DROP TRIGGER page_two_fails")
+        End Using
+        Assert.True(File.Exists(_share & "80.pdf"))
+        Assert.Equal("80|80.pdf|pdf|1", Rows(80)(0))
     End Sub
 
     <Fact>

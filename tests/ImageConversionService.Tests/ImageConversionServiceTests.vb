@@ -77,6 +77,11 @@ Public Class ImageConversionServiceTests
         ' The PDF on page 2 becomes two TIFFs, so the TIFFs on pages 2 and 3 move to 4 and 5.
         _data.ResequencePageNumbers(2, New cDocument With {.SourceTableID = 20, .SourceTableName = "tblCaseDocket", .DocumentSequence = 1, .PageSequence = 2})
         Assert.Equal("4,5", String.Join(",", From d In _data.GetOtherPageDocuments(20, "tblCaseDocket") Where d.DocumentExtension = "tif" Order By d.DocumentID Select d.PageSequence))
+        ' Run again on TIFFs one page too high, they come back to 4 and 5.
+        _data.UpdatetblDocumentPageSequence(tif1, 5)
+        _data.UpdatetblDocumentPageSequence(tif2, 6)
+        _data.ResequencePageNumbers(2, New cDocument With {.SourceTableID = 20, .SourceTableName = "tblCaseDocket", .DocumentSequence = 1, .PageSequence = 2})
+        Assert.Equal("4,5", String.Join(",", From d In _data.GetOtherPageDocuments(20, "tblCaseDocket") Where d.DocumentExtension = "tif" Order By d.DocumentID Select d.PageSequence))
 
         Using c As New SqlConnection(_db.ConnectionString)
             c.Execute("insert into tblDocumentEndorsement (DocumentID, EndorsementText, Page, AddWhiteSpace, SequenceNumber) values (@tif1, 'FILED', 1, 1, 1)", New With {tif1})
@@ -152,7 +157,7 @@ Public Class ImageConversionServiceTests
         Assert.Equal(New Byte() {1, 2}, d.GetDocumentBytes(err))
         d.DocumentImage = Nothing
         d.DocumentShare = _db.Folder
-        d.DocumentPath = "page.tif"
+        d.DocumentPath = "\page.tif"
         File.WriteAllBytes(d.DocumentFullPath, {3})
         Assert.Equal(New Byte() {3}, d.GetDocumentBytes(err))
         Assert.Equal("none", err)
@@ -178,6 +183,19 @@ Public Class ImageConversionServiceTests
         Assert.Equal("0|2", $"{ManageDocumentsInError.InErrorCount}|{ManageDocumentsInError.InErrorIds.Count}")
         ManageDocumentsInError.Reset()
         Assert.Empty(ManageDocumentsInError.InErrorIds)
+        ' One thread adds while another lists and clears.
+        Dim adding As Task = Task.Run(Sub()
+                                          For id As Integer = 1 To 100000
+                                              ManageDocumentsInError.Add(id, "p.pdf")
+                                          Next
+                                      End Sub)
+        While Not adding.IsCompleted
+            ManageDocumentsInError.DocumentIdInError()
+            ManageDocumentsInError.InErrorIds.ToList()
+            ManageDocumentsInError.Init(0)
+        End While
+        Await adding
+        ManageDocumentsInError.Reset()
 
         Dim running As Integer = 0, most As Integer = 0, completed As Integer = 0
         ThreadPool.SetMinThreads(8, 8)

@@ -74,9 +74,9 @@ Public NotInheritable Class bDocuments
     End Sub
     ''' <summary>
     ''' Pages rendered by ConvertPdfToTiff, saved by ProcessConvertedTiffs and counted by
-    ''' LogConvertedTiffs.
+    ''' LogConvertedTiffs. One list per thread, since ConvertFiles converts documents in parallel.
     ''' </summary>
-    Private _imagesBuiltFromPdf As New List(Of AbcDocEntry)
+    <ThreadStatic> Private Shared _imagesBuiltFromPdf As List(Of AbcDocEntry)
 #End Region
 
 #Region "Public Methods"
@@ -199,7 +199,7 @@ Public NotInheritable Class bDocuments
             ' call stays as it was.
             Return 0
         End Try
-        Dim conversionCounter = 0
+        Dim convertedCount As Integer = 0
         ' Init must run before this run's Add calls below.
         ManageDocumentsInError.Init(documents.Count)
         RaiseEvent WriteLogEntry(0, "Conversion", "Checking Documents At Disk")
@@ -243,6 +243,7 @@ Public NotInheritable Class bDocuments
         Parallel.ForEach(documentsToConvert, New ParallelOptions With {.MaxDegreeOfParallelism = Profile._CPU_CoresToUse},
             Sub(d As Common.cDocument)
                 Dim ok As Boolean = True
+                Dim conversionCounter = 0
                 Dim workingPath As String = String.Concat("Attempting to convert document" & vbCrLf, d.Serialize)
                 RaiseEvent WriteLogEntry(0, "Start Conversion", workingPath)
                 Dim zLogFileName As String = ""
@@ -293,6 +294,9 @@ Public NotInheritable Class bDocuments
                             RaiseEvent WriteLogEntry(0, "Conversion", "Conversion Complete" & vbCrLf & d.Serialize)
                         End If
                     End If
+                    If ok Then
+                        Threading.Interlocked.Increment(convertedCount)
+                    End If
 
                 End Try    'if files were put back(conversionCounter < 0), no need to look for them.
             End Sub)
@@ -300,7 +304,7 @@ Public NotInheritable Class bDocuments
 
         Dim stringBuilderForConvertedDocumentLog = New StringBuilder
         stringBuilderForConvertedDocumentLog.Append("Source Document Count: " & documents.Count.ToString & vbCrLf)
-        stringBuilderForConvertedDocumentLog.Append("Final Converted Document Count: " & conversionCounter.ToString)
+        stringBuilderForConvertedDocumentLog.Append("Final Converted Document Count: " & convertedCount.ToString)
         RaiseEvent WriteLogEntry(0, "Conversion", stringBuilderForConvertedDocumentLog.ToString)
 
         Return total
@@ -359,8 +363,8 @@ Public NotInheritable Class bDocuments
         End If
 
         Dim storeAsImage As Boolean = storeInDB
-        ' _imagesBuiltFromPdf is an instance field, so it is cleared before each document.
-        _imagesBuiltFromPdf.Clear()
+        ' _imagesBuiltFromPdf is kept per thread, so it is made anew before each document.
+        _imagesBuiltFromPdf = New List(Of AbcDocEntry)
         Try
             Try
                 If storeAsPdf Then
@@ -374,10 +378,10 @@ Public NotInheritable Class bDocuments
                     If zDocumentExtension = "pdf" AndAlso Not d.IsPDFA Then
                         result = -1
 
-                        ConvertPDFToPDFA(connectionstring, d, deleteSourceFile, debugMode, _log)
+                        Dim pdfaResult As Integer = ConvertPDFToPDFA(connectionstring, d, deleteSourceFile, debugMode, _log)
 
                         'Ocr PDF file if not OCRed
-                        If Profile._OCRTiff AndAlso Not d.OCRed Then
+                        If pdfaResult = 1 AndAlso Profile._OCRTiff AndAlso Not d.OCRed Then
                             ' OCR reads the PDF/A file written just above, because
                             ' ConvertPDFToPDFA points d at it when its database update succeeds.
                             OCRPDF(connectionstring, d, deleteSourceFile, debugMode, _log)
@@ -592,10 +596,10 @@ Public NotInheritable Class bDocuments
                 .ModifyByUserID = d.ModifyByUserID
                 .DocumentID = idOfNextDocument
                 .DocumentExtension = If(Not storeAsPdf, "tif", "pdf")
-                ' With images stored in the database the record gets no file path. Otherwise it
-                ' gets an empty image and a generated path.
+                ' With images stored in the database the record gets the page's bytes and no file
+                ' path. Otherwise it gets an empty image and a generated path.
                 If storeAsImage Then
-                    .DocumentImage = Nothing
+                    .DocumentImage = convertBytes
                     .DocumentPath = String.Empty
                 Else
                     .DocumentImage = blank
@@ -618,10 +622,6 @@ Public NotInheritable Class bDocuments
             If Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate > 0 Then
                 Threading.Thread.Sleep(Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate * 1000)
             End If
-
-            ' Counts attempts, not successes, so it equals the page count whenever the loop
-            ' finishes. A rethrow below leaves this method before the check after the loop.
-            saveImageTries = saveImageTries + 1
 
             Dim isImageSaved As Boolean = dData.SaveImage(dImage)
 
@@ -646,6 +646,9 @@ Public NotInheritable Class bDocuments
                     ' The success fields are set only when the page file was written, and the
                     ' block after the loop needs them to run.
                     If ByteArray.ToFile(dImage.DocumentFullPath, convertBytes) Then  'write the single page file to disc
+                        ' Counts the pages saved, so the source is backed up and deleted only when
+                        ' every page was.
+                        saveImageTries = saveImageTries + 1
                         whenSuccessDocumentID = d.DocumentID
                         whenSuccessSourceTableID = d.SourceTableID
                         whenSuccessDocumentExtension = d.DocumentExtension
@@ -1140,8 +1143,8 @@ Public NotInheritable Class bDocuments
 
     ''' <summary>
     ''' Renders the PDF into _imagesBuiltFromPdf. The contrast-adjusted copy is used only if its
-    ''' file exists and is removed afterwards. The source is deleted only when at least one page was
-    ''' built.
+    ''' file exists and is removed afterwards. The source is left for ProcessConvertedTiffs to
+    ''' delete once every page is saved.
     ''' </summary>
     Private Function ConvertPdfToTiff(d As Common.cDocument, deleteSourceFile As Boolean, debugMode As Boolean, ByRef fileMayBeCorrupt As Boolean, _log As String, originalDocumentFullPath As Object) As Boolean
         Dim timer As Stopwatch = Nothing
@@ -1168,9 +1171,6 @@ Public NotInheritable Class bDocuments
         _imagesBuiltFromPdf = pdfMaker.ToTIFF_Parallel(tempPdfFileToProcess, Profile._CPU_CoresToUse, Profile._UseAsposeNotAbcPdfToConvert_PDF_to_Tif, Profile._UseAcrobatToConvert_PDF_to_Tif, Profile._ColorColorBitsPerChannel, fileMayBeCorrupt)
 
         DeleteFilesWhenAvailable.DeleteFile(tempPdfFileProcessed, True, Nothing)
-        If _imagesBuiltFromPdf.Count > 0 And deleteSourceFile Then
-            DeleteFilesWhenAvailable.DeleteFile(originalDocumentFullPath, True, Nothing) 'remove old document. Don't want to have two versions of the document floating around.
-        End If
         RaiseEvent WriteLogEntry(0, "PDF to TIFF", "FINISH" & vbCrLf & d.Serialize)
 
         If debugMode Then

@@ -318,7 +318,7 @@ Public Class cDocument
     Public Function GetDocumentBytes(ByRef err As String) As Byte()
         If DocumentImage Is Nothing Then
             Try
-                Return ByteArray.FromFile(Path.Combine(DocumentShare, DocumentPath))
+                Return ByteArray.FromFile(DocumentFullPath)
             Catch ex As Exception
                 ' On failure err gets the full exception text and the result is Nothing. On
                 ' success err is left as the caller passed it.

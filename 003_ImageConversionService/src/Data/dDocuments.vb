@@ -70,11 +70,11 @@ Public Class dDocuments
             qry = Profile._CustomSelectStatementForQry
 
         End If
-        Using cmd As New SqlCommand(qry)
-            cmd.Connection = New SqlConnection(_connectionString)
+        Using cmd As New SqlCommand(qry), connection As New SqlConnection(_connectionString)
+            cmd.Connection = connection
             cmd.Connection.Open()
-            ' CloseConnection ties the connection to the reader: disposing the command does not
-            ' close it, ending the reader does. Exit Function still runs both End Using blocks.
+            ' CloseConnection ties the connection to the reader, and the Using closes it too when
+            ' ExecuteReader throws. Exit Function still runs both End Using blocks.
             Using dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 GetDocuments = DataReaderToDocuments(dr)
                 Exit Function
@@ -141,15 +141,14 @@ Public Class dDocuments
             For Each imageInTiff As cDocument In othersInTiff
                 pageSeqenceSort += 1
                 ' Example: PDF PageSequence 3 and 2 new TIFs, so the first row found is written as
-                ' 5 and the second as 6. A row is left alone when its PageSequence already equals
-                ' the counter plus newTiffCount.
-                If imageInTiff.PageSequence <> pageSeqenceSort + newTiffCount Then
+                ' 5 and the second as 6. A row is left alone when it already holds that number.
+                If imageInTiff.PageSequence <> pageSeqenceSort + newTiffCount - 1 Then
                     lstSqlUpdates.Add($"update tblDocument set PageSequence = {pageSeqenceSort + newTiffCount - 1} where documentid = {imageInTiff.DocumentID}")
                 End If
             Next
-            ' All updates go as one batch. Any exception is caught and dropped, so the caller is
-            ' not told whether the numbers changed.
-            ExecuteQuery(String.Join(Environment.NewLine, lstSqlUpdates))
+            ' All updates go as one batch, and none when no row needs changing. Any exception is
+            ' caught and dropped, so the caller is not told whether the numbers changed.
+            If lstSqlUpdates.Count > 0 Then ExecuteQuery(String.Join(Environment.NewLine, lstSqlUpdates))
         Catch ex As Exception
 
         End Try
@@ -230,9 +229,10 @@ WHERE sourcetableid = {sourceid}
         Return sReturnMessage
     End Function
     Public Function HowManyTifFilesExist(sourceid As Integer, sourcetable As String) As Integer
-        Dim iSequence As Integer = 0
+        Dim iSequence As Integer = -1
         Try
-            ' A failed count returns 0, which callers read as "no TIFs yet".
+            ' A failed count returns -1, so ResequencePageNumbers doesn't take it for "no TIFs
+            ' yet" and GetNextPageNumber starts at 1.
             iSequence = Query(Of Integer)("Select count(*) from tblDocument WITH(NOLOCK) where SourcetableId = @SourceTableID AND SourceTableName = @SourcetableName AND DocumentExtension = 'tif'", New With {.SourceTableID = sourceid, .SourceTableName = sourcetable}).FirstOrDefault
         Catch ex As Exception
             'This is a test run. We must run up to 20 times concurrently.
