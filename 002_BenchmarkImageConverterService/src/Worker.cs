@@ -299,10 +299,13 @@ namespace Benchmark.ImageConverterService
             string useCustom = "Using PTG standard Query - ImagingConverter.exe.config/CustomSelectUse is false";
             try
             {
-                useCustom = "Using custom query described as - " + Settings.CustomSelectDecscription;
-                // The custom query file is always read, whatever CustomSelectUse says. A missing
+                // The custom query file is read only when CustomSelectUse is set. Then a missing
                 // or unreadable path is rethrown, which stops the worker from being constructed.
-                Profile._CustomSelectStatementForQry = File.ReadAllText(Settings.CustomSelectText);
+                if (Settings.CustomSelectUse)
+                {
+                    useCustom = "Using custom query described as - " + Settings.CustomSelectDecscription;
+                    Profile._CustomSelectStatementForQry = File.ReadAllText(Settings.CustomSelectText);
+                }
                 sb.AppendLine(useCustom);
             }
             catch (Exception ex)

@@ -54,8 +54,9 @@ namespace BenchmarkImageConverterService.Tests
             Start("Benchmark", "CpuCoresToUse=all", "UseAcrobatToConvert_PDF_to_Tif=true");
             Assert.Equal(1, Profile._CPU_CoresToUse);
 
-            // A custom select file that can't be read stops the start.
+            // A custom select file that can't be read stops the start; without CustomSelectUse none is read.
             Assert.Throws<FileNotFoundException>(() => Start("Benchmark", "CustomSelectText=missing.sql"));
+            Start("Benchmark", "CustomSelectUse=false", "CustomSelectText=");
         }
     }
 }
