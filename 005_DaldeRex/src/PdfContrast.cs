@@ -19,7 +19,7 @@ namespace DaldeRex
 
 		   	try
 			{
-				outfile = inputFile.Replace(Path.GetFileName(inputFile), string.Empty);
+				outfile = Path.GetDirectoryName(inputFile);
 				outfile = Path.Combine(outfile, Path.GetFileNameWithoutExtension(inputFile) + "_HighContrast.pdf");
 
 				if (File.Exists(outfile) == true)
@@ -28,7 +28,7 @@ namespace DaldeRex
 					File.Delete(outfile);
 				}
 
-				Doc inDoc = new Doc();
+				using Doc inDoc = new Doc();
 				inDoc.Read(inputFile);
            		for (int pageNo = 1; pageNo <= inDoc.PageCount; pageNo++)
 				{

@@ -95,8 +95,10 @@ namespace DaldeRex
             string contentsType = mDoc.GetInfo(mDoc.Page, "/Contents:Type");
 
             if (contentsType == "Array")
-            { // content stream is already an array
-                mDoc.SetInfo(mDoc.Page, "/Contents[0]:Ref", streamID);
+            { // content stream is already an array: the gs stream goes in front of its entries
+                string oldContents = mDoc.GetInfo(mDoc.Page, "/Contents");
+
+                mDoc.SetInfo(mDoc.Page, "/Contents", "[" + streamID.ToString() + " 0 R " + oldContents.TrimStart().Substring(1));
             }
             else if (contentsType == "Ref")
             { // replace with an array

@@ -121,7 +121,7 @@ namespace WebSupergoo.ABCpdf11
 
         /// <summary>
         /// Sets the value at the path: with ":Ref" a reference to that object number, else the
-        /// object the text describes. With "[n]" the value goes into the array before entry n.
+        /// object the text describes. With "[n]" the value replaces entry n of the array.
         /// </summary>
         public void SetInfo(int id, string path, string value)
         {
@@ -130,7 +130,7 @@ namespace WebSupergoo.ABCpdf11
                 ? _pdf.Internals.GetObject(new PdfObjectID(int.Parse(value, CultureInfo.InvariantCulture))).ReferenceNotNull
                 : ObjectText.Parse(_pdf, value);
             if (form.Groups["index"].Success)
-                ((PdfArray)Resolve(dict.Elements[key])).Elements.Insert(int.Parse(form.Groups["index"].Value), item);
+                ((PdfArray)Resolve(dict.Elements[key])).Elements[int.Parse(form.Groups["index"].Value)] = item;
             else
                 dict.Elements[key] = item;
         }
