@@ -116,8 +116,9 @@ Public Class ConvertFilesTests
     <Fact>
     Public Sub TiffModeStoresPagesInTheDatabase()
         Dim pdf As Integer = AddRow(70, Gs("70.pdf", "pdfwrite", "One", "Two"), "pdf")
-        Assert.Equal(1, Convert(storeInDb:=True))
-        ' Each page's TIFF is in its record, and the PDF's record is gone.
+        Assert.Equal(1, Convert(deleteOriginal:=True, storeInDb:=True))
+        ' Each page's TIFF is in its record, and the PDF's record and file are gone.
+        Assert.False(File.Exists(_share & "70.pdf"))
         Dim images = Values(Of Byte())("SELECT DocumentImage FROM tblDocument WHERE SourceTableID = 70 ORDER BY PageSequence")
         Assert.Equal(2, images.Count)
         Assert.All(images, Sub(b) Assert.Equal("II*", Text.Encoding.ASCII.GetString(b, 0, 3)))

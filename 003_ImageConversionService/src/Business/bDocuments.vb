@@ -550,8 +550,8 @@ Public NotInheritable Class bDocuments
 
     ''' <summary>
     ''' Saves one new record and one single-page file for each rendered page. It then backs up the
-    ''' source record, updates the page count and deletes the source file, but only if at least one
-    ''' page file was written.
+    ''' source record, updates the page count and deletes the source file, but only if every page
+    ''' file was written.
     ''' </summary>
     Private Sub ProcessConvertedTiffs(connectionstring As String, d As Common.cDocument, ByRef result As Integer, deleteSourceFile As Boolean, debugMode As Boolean, storeAsPdf As Boolean, ByRef whenSuccessDocumentID As Integer, ByRef whenSuccessSourceTableID As Integer, ByRef whenSuccessDocumentExtension As String, ByRef whenSuccessSourceTableName As String, blank() As Byte, _log As String, originalDocumentFullPath As Object, ByRef idOfNextDocument As Integer, storeAsImage As Boolean)
         RaiseEvent WriteLogEntry(0, "Conversion", "Image Information:" + vbCrLf + d.Serialize)
@@ -658,13 +658,17 @@ Public NotInheritable Class bDocuments
                     If debugMode Then DebugLog(_log, "Deleting file/record from database, ImagesStoredInDB=True", d.Serialize)
                     ' Runs for every page saved this way, each time with the source document's ID.
                     ' It never sets the success fields, so the block after the loop is skipped in
-                    ' this mode.
+                    ' this mode; the source file is deleted just before it.
                     dData.DeleteImage(d.DocumentID)    'delete the document from the database because ImagesStoredInDB is True
+                    saveImageTries = saveImageTries + 1
                 End If
             End If
             pagenum = pagenum + 1
         Next
 
+        If storeAsImage AndAlso deleteSourceFile AndAlso saveImageTries = _imagesBuiltFromPdf.Count Then
+            DeleteFilesWhenAvailable.DeleteFile(originalDocumentFullPath, True, Nothing)
+        End If
         Dim dataForUpdatingEndorsementPage As New Data.dDocuments(connectionstring)
         If whenSuccessDocumentID <> 0 Then
             If saveImageTries = _imagesBuiltFromPdf.Count OrElse storeAsPdf Then
