@@ -49,19 +49,27 @@ public class DordaNoTests
         SSLemailTryAgainDelayTime = 10,
     };
 
-    [Fact]
-    public async Task SendEmailToOneAddress_DeliversHtmlWithRecipientsAndAttachment()
+    // Sends one message to two recipients through a mailer that setUp finishes, and hands back what arrived.
+    private static async Task<MimeMessage> SendOne(Action<DordaNo> setUp)
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();
         var received = ReceiveOneMessage(listener);
         var mailer = Mailer(((IPEndPoint)listener.LocalEndpoint).Port);
-        mailer.SSLemailAttachment = new[] { new Attachment(new MemoryStream(Encoding.ASCII.GetBytes("page 1")), "log.txt") };
+        setUp(mailer);
 
         Assert.True(mailer.SendEmailToOneAddress("judge@example.org", new StringCollection { "judge@example.org", "clerk@example.org" }));
 
         var message = await received;
         listener.Stop();
+        return message;
+    }
+
+    [Fact]
+    public async Task SendEmailToOneAddress_DeliversHtmlWithRecipientsAndAttachment()
+    {
+        var message = await SendOne(mailer => mailer.SSLemailAttachment = new[] { new Attachment(new MemoryStream(Encoding.ASCII.GetBytes("page 1")), "log.txt") });
+
         Assert.Equal("converter@example.org", message.From.Mailboxes.Single().Address);
         Assert.Equal("judge@example.org", message.To.Mailboxes.Single().Address);
         Assert.Equal("Recipients:<br />judge@example.org<br />clerk@example.org Converted.", message.HtmlBody.TrimEnd());
@@ -75,16 +83,8 @@ public class DordaNoTests
     [Fact]
     public async Task SendEmailToOneAddress_PlainTextAlsoListsRecipients()
     {
-        var listener = new TcpListener(IPAddress.Loopback, 0);
-        listener.Start();
-        var received = ReceiveOneMessage(listener);
-        var mailer = Mailer(((IPEndPoint)listener.LocalEndpoint).Port);
-        mailer.SSLemailBodyIsHtml = false;
+        var message = await SendOne(mailer => mailer.SSLemailBodyIsHtml = false);
 
-        Assert.True(mailer.SendEmailToOneAddress("judge@example.org", new StringCollection { "judge@example.org", "clerk@example.org" }));
-
-        var message = await received;
-        listener.Stop();
         Assert.Equal("Recipients:\njudge@example.org\nclerk@example.org Converted.", message.TextBody.ReplaceLineEndings("\n").TrimEnd());
     }
 
