@@ -144,18 +144,13 @@ namespace Benchmark.ImageConverterService
 
         private bool IsAppRunning()
         {
-            bool ret = false;
             string AppGuid = "e50cf829-f6b9-471e-8d9f-67eac3699f09";
 
             // The mutex is kept in a static field so it stays owned for the life of the process.
             // The Global prefix makes it visible across sessions, so a console run and a service
             // run also see each other.
-            _instanceMutex = new Mutex(true, @"Global\" + AppGuid, out bool aIsNewInstance);
-            if (!aIsNewInstance)
-                ret = true;
-            else
-                ret = false;
-            return ret;
+            _instanceMutex = new Mutex(true, @"Global\" + AppGuid, out bool isNewInstance);
+            return !isNewInstance;
         }
 
         private void Load()
