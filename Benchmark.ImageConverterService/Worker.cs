@@ -345,7 +345,7 @@ namespace Benchmark.ImageConverterService
 
         private void DebugEntry(string logfile, string message)
         {
-            WriteLogEntry( 0, "", message, DebugEventType, logfile);
+            WriteLogEntry(EntryInformation, "", message, DebugEventType, logfile);
         }
 
         private static bool _isWorking = false;
