@@ -224,11 +224,11 @@ namespace Benchmark.ImageConverterService
                 Profile._IncreasePdfContrast = false;
             }
             string isColorError = string.Empty;
-            Profile._ColorColorBitsPerChannel = 1;
+            Profile._ColorBitsPerChannel = 1;
             // Only 4, 8 or 32 are accepted; any other value falls back to 1.
             if (Settings.ColorBitsPerChannel == 4 || Settings.ColorBitsPerChannel == 8 || Settings.ColorBitsPerChannel == 32)
             {
-                Profile._ColorColorBitsPerChannel = Settings.ColorBitsPerChannel;
+                Profile._ColorBitsPerChannel = Settings.ColorBitsPerChannel;
             }
             Profile._MarkCorruptFileWith_ErrCorrupt = Settings.MarkCorruptFileWith_ErrCorrupt;
             Profile._OCRTiff = Settings.OCRTiff;
@@ -283,7 +283,7 @@ namespace Benchmark.ImageConverterService
             sb.AppendLine("Using IncreasePdfContrast (obsolete) " + Profile._IncreasePdfContrast.ToString());
             if (isColorError == string.Empty)
             {
-                sb.AppendLine("Using ColorBitsPerChannel " + Profile._ColorColorBitsPerChannel.ToString());
+                sb.AppendLine("Using ColorBitsPerChannel " + Profile._ColorBitsPerChannel.ToString());
             }
             else
             {

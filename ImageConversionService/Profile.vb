@@ -31,7 +31,7 @@ Public Class Profile
     Public Shared _UseAcrobatToConvert_PDF_to_Tif As Boolean = False
     Public Shared _FileNamingRules As String = "Standard"
     Public Shared _IncreasePdfContrast As Boolean = False
-    Public Shared _ColorColorBitsPerChannel As Integer = 1
+    Public Shared _ColorBitsPerChannel As Integer = 1
     Public Shared _StopProcess As Boolean = False
     Public Shared _MarkCorruptFileWith_ErrCorrupt As Boolean = False
     Public Shared _OCRTiff As Boolean = False

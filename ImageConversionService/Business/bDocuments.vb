@@ -1172,7 +1172,7 @@ Public NotInheritable Class bDocuments
             End If
         End If
 
-        _imagesBuiltFromPdf = pdfMaker.ToTIFF_Parallel(tempPdfFileToProcess, Profile._CPU_CoresToUse, Profile._UseAsposeNotAbcPdfToConvert_PDF_to_Tif, Profile._UseAcrobatToConvert_PDF_to_Tif, Profile._ColorColorBitsPerChannel, fileMayBeCorrupt)
+        _imagesBuiltFromPdf = pdfMaker.ToTIFF_Parallel(tempPdfFileToProcess, Profile._CPU_CoresToUse, Profile._UseAsposeNotAbcPdfToConvert_PDF_to_Tif, Profile._UseAcrobatToConvert_PDF_to_Tif, Profile._ColorBitsPerChannel, fileMayBeCorrupt)
 
         DeleteFilesWhenAvailable.DeleteFile(tempPdfFileProcessed, True, Nothing)
         RaiseEvent WriteLogEntry(0, "PDF to TIFF", "FINISH" & vbCrLf & d.Serialize)

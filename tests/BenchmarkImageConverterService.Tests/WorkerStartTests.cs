@@ -31,7 +31,7 @@ namespace BenchmarkImageConverterService.Tests
                 "UseAsposeNotMsWordToConvert_Docf_to_Pdf=true", "UseAsposeNotAbcPdfToConvert_PDF_to_Tif=true",
                 "IncreasePdfContrast=true", "PTG_Test_Only_DeleteTifAfterTestCycle=true", "PTG_TestOnly_SleepSeconds_DbUpdate=5");
             Assert.Equal(Environment.ProcessorCount, Profile._CPU_CoresToUse);
-            Assert.Equal(8, Profile._ColorColorBitsPerChannel);
+            Assert.Equal(8, Profile._ColorBitsPerChannel);
             Assert.False(Profile._UseAsposeNotMsWordToConvert_Docf_to_Pdf);
             Assert.False(Profile._UseAsposeNotAbcPdfToConvert_PDF_to_Tif);
             Assert.False(Profile._IncreasePdfContrast);
@@ -43,7 +43,7 @@ namespace BenchmarkImageConverterService.Tests
             Start("CourtDev1", "CpuCoresToUse=alllessone", "ColorBitsPerChannel=2",
                 "PTG_Test_Only_DeleteTifAfterTestCycle=true", "PTG_TestOnly_SleepSeconds_DbUpdate=-5");
             Assert.Equal(Math.Max(Environment.ProcessorCount - 1, 1), Profile._CPU_CoresToUse);
-            Assert.Equal(1, Profile._ColorColorBitsPerChannel);
+            Assert.Equal(1, Profile._ColorBitsPerChannel);
             Assert.True(Profile._FENRIZA_Test_Only_DeleteTifAfterTestCycle);
             Assert.Equal(5, Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate);
 

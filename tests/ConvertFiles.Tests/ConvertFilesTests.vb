@@ -28,7 +28,7 @@ Public Class ConvertFilesTests
         OCR.Initialize(Path.Combine(_temp, "OCR"))
         Profile._CPU_CoresToUse = Environment.ProcessorCount
         Profile._FileNamingRules = "standard"
-        Profile._ColorColorBitsPerChannel = 1
+        Profile._ColorBitsPerChannel = 1
         Profile._MarkCorruptFileWith_ErrCorrupt = True
         Profile._OCRTiff = False
         Profile._FENRIZA_TestOnly_SleepSeconds_DbUpdate = 0
