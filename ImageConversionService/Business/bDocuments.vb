@@ -339,9 +339,8 @@ Public NotInheritable Class bDocuments
         Dim blank() As Byte = {}
         Dim _log As String = logfile
         ' Captured before any step rewrites d.DocumentPath, so the later .pdf check and source
-        ' delete use the path the run started with. It is typed Object, so EndsWith on it is late
-        ' bound.
-        Dim originalDocumentFullPath As Object = d.DocumentFullPath
+        ' delete use the path the run started with.
+        Dim originalDocumentFullPath As String = d.DocumentFullPath
 
         'lets check to see if the file is on the disk
         If d.DocumentPath.Trim.Length = 0 AndAlso d.DocumentImage Is Nothing Then
@@ -537,7 +536,7 @@ Public NotInheritable Class bDocuments
     ''' pages built. After a save ProcessConvertedTiffs leaves result at 1, so five pages give 1 + 5
     ''' = 6. The list is then cleared so the count cannot be added twice.
     ''' </summary>
-    Private Function LogConvertedTiffs(d As Common.cDocument, result As Integer, debugMode As Boolean, storeAsPdf As Boolean, _log As String, originalDocumentFullPath As Object) As Integer
+    Private Function LogConvertedTiffs(d As Common.cDocument, result As Integer, debugMode As Boolean, storeAsPdf As Boolean, _log As String, originalDocumentFullPath As String) As Integer
         If Not storeAsPdf AndAlso originalDocumentFullPath.EndsWith(".pdf") AndAlso _imagesBuiltFromPdf IsNot Nothing Then
             RaiseEvent WriteLogEntry(0, "Convert Document", "Converted into " + _imagesBuiltFromPdf.Count.ToString + " record(s)")
 
@@ -553,7 +552,7 @@ Public NotInheritable Class bDocuments
     ''' source record, updates the page count and deletes the source file, but only if every page
     ''' file was written.
     ''' </summary>
-    Private Sub ProcessConvertedTiffs(connectionstring As String, d As Common.cDocument, ByRef result As Integer, deleteSourceFile As Boolean, debugMode As Boolean, storeAsPdf As Boolean, ByRef whenSuccessDocumentID As Integer, ByRef whenSuccessSourceTableID As Integer, ByRef whenSuccessDocumentExtension As String, ByRef whenSuccessSourceTableName As String, blank() As Byte, _log As String, originalDocumentFullPath As Object, ByRef idOfNextDocument As Integer, storeAsImage As Boolean)
+    Private Sub ProcessConvertedTiffs(connectionstring As String, d As Common.cDocument, ByRef result As Integer, deleteSourceFile As Boolean, debugMode As Boolean, storeAsPdf As Boolean, ByRef whenSuccessDocumentID As Integer, ByRef whenSuccessSourceTableID As Integer, ByRef whenSuccessDocumentExtension As String, ByRef whenSuccessSourceTableName As String, blank() As Byte, _log As String, originalDocumentFullPath As String, ByRef idOfNextDocument As Integer, storeAsImage As Boolean)
         RaiseEvent WriteLogEntry(0, "Conversion", "Image Information:" + vbCrLf + d.Serialize)
         Dim saveImageTries As Integer = 0
         Dim first As Stopwatch = Nothing
@@ -1150,7 +1149,7 @@ Public NotInheritable Class bDocuments
     ''' file exists and is removed afterwards. The source is left for ProcessConvertedTiffs to
     ''' delete once every page is saved.
     ''' </summary>
-    Private Function ConvertPdfToTiff(d As Common.cDocument, deleteSourceFile As Boolean, debugMode As Boolean, ByRef fileMayBeCorrupt As Boolean, _log As String, originalDocumentFullPath As Object) As Boolean
+    Private Function ConvertPdfToTiff(d As Common.cDocument, deleteSourceFile As Boolean, debugMode As Boolean, ByRef fileMayBeCorrupt As Boolean, _log As String, originalDocumentFullPath As String) As Boolean
         Dim timer As Stopwatch = Nothing
         Dim pdfMaker As New PDF(TempFilePath)
 
