@@ -1118,7 +1118,7 @@ Public NotInheritable Class bDocuments
     ''' <summary>
     ''' When the flag is set only PDF pages pass; otherwise every page passes.
     ''' </summary>
-    Private Shared Function IsCitationPDFOrNot(doc As Common.cDocument, checkForCitationPDF As Object) As Boolean
+    Private Shared Function IsCitationPDFOrNot(doc As Common.cDocument, checkForCitationPDF As Boolean) As Boolean
         Return (checkForCitationPDF AndAlso doc.DocumentExtension.Equals("PDF", StringComparison.CurrentCultureIgnoreCase)) OrElse Not checkForCitationPDF
     End Function
 
