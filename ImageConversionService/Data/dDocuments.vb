@@ -166,7 +166,7 @@ Public Class dDocuments
     End Function
 
     Public Function UpdateDocumentEndorsementPages(endorsements As List(Of cDocumentEndorsement)) As String
-        Dim sReturnMessage As Object = String.Empty
+        Dim sReturnMessage As String = String.Empty
         Try
             ' Moves each endorsement to its new page and document in one batch. An empty return
             ' means success; otherwise it holds the exception text.
@@ -216,7 +216,7 @@ WHERE sourcetableid = {sourceid}
     End Function
 
     Public Function DeleteOtherPageDocuments(sourceid As Integer, sourcetable As String, documentid As Integer) As String
-        Dim sReturnMessage As Object = String.Empty
+        Dim sReturnMessage As String = String.Empty
         Try
             ' Nothing is deleted. Every other row of the source gets a negated id, which takes it
             ' out of any query that filters on the positive id. The row named by documentid is
@@ -332,7 +332,7 @@ WHERE sourcetableid = {sourceid}
     End Function
 
     Public Function ChangeImageInformation(ByVal documentId As Integer, ByVal documentPath As String, ByVal documentExtension As String, Optional ByVal conformance As String = "", Optional ByVal ocred As Boolean = False, Optional ByVal pageCount As Integer = 0, Optional ByVal hiddenpages As String = "") As String
-        Dim sReturnMessage As Object = String.Empty
+        Dim sReturnMessage As String = String.Empty
         Const sqlCmdUpdateExt As String =
        "UPDATE tblDocument" +
        " SET DocumentPath = @DocumentPath," +
@@ -364,7 +364,7 @@ WHERE sourcetableid = {sourceid}
     End Function
 
     Public Function ChangeOriginalImageInformation(ByVal documentId As Integer, ByVal documentShare As String, ByVal documentPath As String, ByVal documentExtension As String) As String
-        Dim sReturnMessage As Object = String.Empty
+        Dim sReturnMessage As String = String.Empty
         Const sqlCmdUpdateExt As String =
        "UPDATE tblDocument" +
        " SET OriginalDocumentPath = @DocumentPath," +
@@ -384,7 +384,7 @@ WHERE sourcetableid = {sourceid}
     End Function
 
     Public Function ChangeDocumentExtension(ByVal documentId As Integer, ByVal newDocExtension As String) As String
-        Dim sReturnMessage As Object = String.Empty
+        Dim sReturnMessage As String = String.Empty
         Const sqlCmdUpdateExt As String =
        "UPDATE tblDocument" +
        " SET DocumentExtension = @DocumentExtension" +
