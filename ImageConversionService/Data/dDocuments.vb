@@ -91,10 +91,10 @@ Public Class dDocuments
     ''' non-positive id, e.g. 42 or -42 both become -42, and "pdf" becomes "*pdf". Zero stays zero.
     ''' </summary>
     Public Function BackupImage(id As Integer, sourceID As Integer, extension As String) As Boolean
-        Dim x As String = "Update tblDocument set SourceTableID = @SourceTableID, DocumentExtension = @DocumentExtension where DocumentID = @DocumentID"
-        Dim y As Integer = Math.Abs(sourceID) * -1
+        Dim sql As String = "Update tblDocument set SourceTableID = @SourceTableID, DocumentExtension = @DocumentExtension where DocumentID = @DocumentID"
+        Dim negatedSourceID As Integer = Math.Abs(sourceID) * -1
         Dim ext As String = $"*{extension}"
-        Return ExecuteQuery(x, New With {.DocumentID = id, .SourceTableID = y, .DocumentExtension = ext}) > 0
+        Return ExecuteQuery(sql, New With {.DocumentID = id, .SourceTableID = negatedSourceID, .DocumentExtension = ext}) > 0
     End Function
     Public Sub UpdatetblCaseDocketPageCount(sourceTableId As Integer, sourceTableName As String, pageCount As Integer)
         ' Only tblCaseDocket rows carry a page count; any other name is ignored, with case not
