@@ -756,7 +756,7 @@ Public NotInheritable Class bDocuments
                 ' separately.
                 docsToApplyEndorsements = allDocuments.Where(Function(document As Common.cDocument) Not document.IsPDF).ToList
             End If
-            Dim docPageCounter As New FENRIZA.Shared.ImageManipulation.AnnotateStamp()
+            Dim annotateStamp As New FENRIZA.Shared.ImageManipulation.AnnotateStamp()
             Parallel.ForEach(docsToApplyEndorsements, Sub(document As Common.cDocument)
                                                           If endorsements.ContainsKey(document.DocumentID) Then
                                                               For Each cde In endorsements.Item(document.DocumentID)
@@ -771,7 +771,7 @@ Public NotInheritable Class bDocuments
                                                                       Else
                                                                           settings.Add("IsPDF", String.Equals(document.DocumentExtension, "pdf", StringComparison.CurrentCultureIgnoreCase).ToString())
                                                                       End If
-                                                                      document.DocumentImage = docPageCounter.RemoveStamp(document.DocumentImage, settings, Nothing)
+                                                                      document.DocumentImage = annotateStamp.RemoveStamp(document.DocumentImage, settings, Nothing)
                                                                   End If
                                                               Next
                                                           End If
@@ -828,7 +828,7 @@ Public NotInheritable Class bDocuments
         ' split page 0 takes endorsements with Page 3.
         Dim incrementPageCount As Integer = If(initialPDF Is Nothing, 1, FENRIZA.Shared.ImageManipulation.PDFHelper.GetPageCount(initialPDF) + 1)
 
-        Dim docPageCounter = New FENRIZA.Shared.ImageManipulation.AnnotateStamp()
+        Dim annotateStamp = New FENRIZA.Shared.ImageManipulation.AnnotateStamp()
         ' Each page is stamped on its own, hence PDFPage 1. AsOrdered keeps the merged pages in
         ' their original order.
         pdf = FENRIZA.Shared.ImageManipulation.PDFHelper.MergePDFPages(FENRIZA.Shared.ImageManipulation.PDFHelper.SplitPDFPages(pdf).AsParallel.AsOrdered.Select(
@@ -846,7 +846,7 @@ Public NotInheritable Class bDocuments
                     Else
                         settings("PDFPage") = CStr(1)
                     End If
-                    singlePage = docPageCounter.Stamp(singlePage, settings)
+                    singlePage = annotateStamp.Stamp(singlePage, settings)
                 Next
                 Return singlePage
             End Function).ToList)
