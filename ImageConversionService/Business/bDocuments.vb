@@ -602,7 +602,7 @@ Public NotInheritable Class bDocuments
                     .DocumentPath = String.Empty
                 Else
                     .DocumentImage = blank
-                    GetDocumentDocumentPathAndShare(dImage, idOfNextDocument, d, pagenum, connectionstring)
+                    GetDocumentPathAndShare(dImage, idOfNextDocument, d, pagenum, connectionstring)
                 End If
                 .ModifyDate = DateTime.Now
                 .PageSequence = pagenum
@@ -1188,7 +1188,7 @@ Public NotInheritable Class bDocuments
         End If
         Return fileMayBeCorrupt
     End Function
-    Private Function GetDocumentDocumentPathAndShare(ByVal doc As Common.cDocument, ByRef idOfNextDocument As Integer, ByVal dSourceDocument As Common.cDocument, page As Integer, connectionstring As String) As Boolean
+    Private Function GetDocumentPathAndShare(ByVal doc As Common.cDocument, ByRef idOfNextDocument As Integer, ByVal dSourceDocument As Common.cDocument, page As Integer, connectionstring As String) As Boolean
         Dim isSuccesful As Boolean = True
         Dim NewShare As String = String.Empty
         Dim newPath As String = String.Empty
