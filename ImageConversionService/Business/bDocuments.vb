@@ -967,9 +967,9 @@ Public NotInheritable Class bDocuments
     ''' occurrence of the name text in the path.
     ''' </summary>
     Private Function AppendFileName(ByVal filePath As String, ByVal newFileName As String)
-        Dim ext As String = Path.GetFileName(filePath)
-        If Not String.IsNullOrWhiteSpace(ext) Then
-            Return filePath.Replace(ext, newFileName + "" + ext)
+        Dim fileName As String = Path.GetFileName(filePath)
+        If Not String.IsNullOrWhiteSpace(fileName) Then
+            Return filePath.Replace(fileName, newFileName + fileName)
         Else
             Return filePath + "ORIGINAL.pdf"
         End If
