@@ -361,7 +361,6 @@ Public NotInheritable Class bDocuments
             End If
         End If
 
-        Dim storeAsImage As Boolean = storeInDB
         ' _imagesBuiltFromPdf is kept per thread, so it is made anew before each document.
         _imagesBuiltFromPdf = New List(Of AbcDocEntry)
         Try
@@ -429,7 +428,7 @@ Public NotInheritable Class bDocuments
                 ' ApplicationException with the original message.
                 Throw New ApplicationException(ex.Message)
             End Try
-            ProcessConvertedTiffs(connectionstring, d, result, deleteSourceFile, debugMode, storeAsPdf, whenSuccessDocumentID, whenSuccessSourceTableID, whenSuccessDocumentExtension, whenSuccessSourceTableName, blank, _log, originalDocumentFullPath, idOfNextDocument, storeAsImage)
+            ProcessConvertedTiffs(connectionstring, d, result, deleteSourceFile, debugMode, storeAsPdf, whenSuccessDocumentID, whenSuccessSourceTableID, whenSuccessDocumentExtension, whenSuccessSourceTableName, blank, _log, originalDocumentFullPath, idOfNextDocument, storeInDB)
         Catch ex As Exception
             _imagesBuiltFromPdf.Clear()
             RaiseEvent WriteLogEntry(2, "Conversion", ex.ToString & vbCrLf & d.Serialize)
