@@ -314,8 +314,8 @@ namespace Drarivan.ImagXpressSdk
 				// error.
 				if (this.IsAttached)
 				{
-					Result lte;
-					if ((lte = WorkerImports.IX_GetDebug( _worker, out retVal)) != Result.Success) ErrorHandler.HandleError(this, lte);
+					Result result;
+					if ((result = WorkerImports.IX_GetDebug( _worker, out retVal)) != Result.Success) ErrorHandler.HandleError(this, result);
 				}
 				// This keeps the object alive until the native call returns, so the finalizer
 				// cannot free the workspace in the middle of the call.
@@ -326,8 +326,8 @@ namespace Drarivan.ImagXpressSdk
 			{
 				if (this.IsAttached)
 				{
-					Result lte;
-					if ((lte = WorkerImports.IX_SetDebug(_worker, value)) != Result.Success) ErrorHandler.HandleError(this, lte);
+					Result result;
+					if ((result = WorkerImports.IX_SetDebug(_worker, value)) != Result.Success) ErrorHandler.HandleError(this, result);
 				}
 				GC.KeepAlive( this );
 			}
@@ -342,16 +342,16 @@ namespace Drarivan.ImagXpressSdk
 		{
 			get
 			{
-				IntPtr intPtr = IntPtr.Zero;
+				IntPtr logFilePointer = IntPtr.Zero;
 				string retVal = String.Empty;
 				if (this.IsAttached)
 				{
-					Result lte;
-					if ((lte = WorkerImports.IX_GetDebugLogFile(_worker, out intPtr)) != Result.Success) ErrorHandler.HandleError(this, lte);
+					Result result;
+					if ((result = WorkerImports.IX_GetDebugLogFile(_worker, out logFilePointer)) != Result.Success) ErrorHandler.HandleError(this, result);
 
 					// If the native call leaves the pointer zero, PtrToStringUni yields null
 					// rather than String.Empty.
-					retVal = Marshal.PtrToStringUni(intPtr);
+					retVal = Marshal.PtrToStringUni(logFilePointer);
 				}
 				GC.KeepAlive(this);
 				return retVal;
@@ -360,8 +360,8 @@ namespace Drarivan.ImagXpressSdk
 			{
 				if (this.IsAttached)
 				{
-					Result lte;
-					if ((lte = WorkerImports.IX_SetDebugLogFile(_worker, value)) != Result.Success) ErrorHandler.HandleError(this, lte);
+					Result result;
+					if ((result = WorkerImports.IX_SetDebugLogFile(_worker, value)) != Result.Success) ErrorHandler.HandleError(this, result);
 				}
 				GC.KeepAlive( this );
 			}
@@ -386,8 +386,8 @@ namespace Drarivan.ImagXpressSdk
 				DebugErrorLevel retVal = DebugErrorLevel.Production;
 				if (this.IsAttached)
 				{
-					Result lte;
-					if ((lte = WorkerImports.IX_GetErrorLevel(_worker, out retVal)) != Result.Success) ErrorHandler.HandleError(this, lte);
+					Result result;
+					if ((result = WorkerImports.IX_GetErrorLevel(_worker, out retVal)) != Result.Success) ErrorHandler.HandleError(this, result);
 				}
 				GC.KeepAlive( this );
 				return retVal;
@@ -400,8 +400,8 @@ namespace Drarivan.ImagXpressSdk
 				{
 					if (this.IsAttached)
 					{
-						Result lte;
-						if ((lte = WorkerImports.IX_SetErrorLevel(_worker, value)) != Result.Success) ErrorHandler.HandleError(this, lte);
+						Result result;
+						if ((result = WorkerImports.IX_SetErrorLevel(_worker, value)) != Result.Success) ErrorHandler.HandleError(this, result);
 					}
 					GC.KeepAlive( this );
 					return;
