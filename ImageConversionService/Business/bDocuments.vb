@@ -114,7 +114,7 @@ Public NotInheritable Class bDocuments
             message = fex.Message
             ' A missing file is also marked ERR_NotFound in the database, not only reported.
             Dim daD As New Data.dDocuments(connectionString)
-            daD.ChangeDocumentExtension(documentId, "ERR_NotFound")
+            daD.ChangeDocumentExtension(documentId, Data.dDocuments.ERR_NotFound)
         Catch ex As Exception
             message = ex.Message
         End Try
@@ -229,7 +229,7 @@ Public NotInheritable Class bDocuments
                 ' Any size message sets ERR_0_Len, including one that came from an exception in
                 ' FileSizeOnDisk.
                 Dim dData As New Data.dDocuments(connectionString)
-                dData.ChangeDocumentExtension(d.DocumentID, "ERR_0_Len")
+                dData.ChangeDocumentExtension(d.DocumentID, Data.dDocuments.ERR_0_LEN)
             End If
         Next
         Dim documentsToConvert = (From row In documentsGroupedPerDcoument Where String.IsNullOrWhiteSpace(row.LockedMessage) AndAlso String.IsNullOrWhiteSpace(row.SizeAtDiskMessage)).ToList
@@ -274,7 +274,7 @@ Public NotInheritable Class bDocuments
                         'no file saved. try to set Extension to ERR_NotFound
                         If Not IO.File.Exists(d.DocumentFullPath) Then
                             Dim fData As New Data.dDocuments(connectionString)
-                            Dim zErrMessage = fData.ChangeDocumentExtension(d.DocumentID, "ERR_NotFound")
+                            Dim zErrMessage = fData.ChangeDocumentExtension(d.DocumentID, Data.dDocuments.ERR_NotFound)
                             RaiseEvent WriteLogEntry(2, zErrMessage + vbCrLf, "")
                         Else
                             ManageDocumentsInError.Add(d.DocumentID, d.DocumentFullPath)
@@ -314,7 +314,7 @@ Public NotInheritable Class bDocuments
         If procDoc.Result = 0 Then
             If Not File.Exists(procDoc.Document.DocumentFullPath) Then
                 Dim dData As New Data.dDocuments(connectionString)
-                Dim message = dData.ChangeDocumentExtension(procDoc.Document.DocumentID, "ERR_NotFound")
+                Dim message = dData.ChangeDocumentExtension(procDoc.Document.DocumentID, Data.dDocuments.ERR_NotFound)
                 RaiseEvent WriteLogEntry(2, message + vbCrLf, String.Empty)
             Else
                 ManageDocumentsInError.Add(procDoc.Document.DocumentID, procDoc.Document.DocumentFullPath)
@@ -354,7 +354,7 @@ Public NotInheritable Class bDocuments
             ' on to the conversion below.
             If Not File.Exists(d.DocumentFullPath) Then
                 Dim dData As New Data.dDocuments(connectionstring)
-                Dim message = dData.ChangeDocumentExtension(d.DocumentID, "ERR_NotFound")
+                Dim message = dData.ChangeDocumentExtension(d.DocumentID, Data.dDocuments.ERR_NotFound)
                 RaiseEvent WriteLogEntry(2, message + vbCrLf, String.Empty)
                 If debugMode Then DebugLog(_log, message + d.DocumentFullPath, d.Serialize)
                 result = 0
@@ -421,7 +421,7 @@ Public NotInheritable Class bDocuments
                 If tifCorruptionSuspected And Profile._MarkCorruptFileWith_ErrCorrupt Then
                     DebugLog(_log, "File marked ERR_Corrupt", String.Empty)
                     Dim dData As New Data.dDocuments(connectionstring)
-                    dData.ChangeDocumentExtension(d.DocumentID, "ERR_Corrupt")
+                    dData.ChangeDocumentExtension(d.DocumentID, Data.dDocuments.ERR_Corrupt)
                 End If
                 ' The rethrow only reaches the outer Catch below, which logs and exits, so
                 ' ConvertFiles sees result rather than an exception. The logged type is
@@ -1134,10 +1134,10 @@ Public NotInheritable Class bDocuments
         If zError <> String.Empty Then
             RaiseEvent WriteLogEntry(2, "Error Converting Word to PDF", zError & vbCrLf & d.Serialize)
             ManageDocumentsInError.Add(d.DocumentID, d.DocumentFullPath)
-            If zError.Contains("ERR_Password_Protected") Then
+            If zError.Contains(Data.dDocuments.ERR_Password_Protected) Then
                 DebugLog(_log, "File marked ERR_Password_Protected", String.Empty)
                 Dim dData As New Data.dDocuments(connectionstring)
-                dData.ChangeDocumentExtension(d.DocumentID, "ERR_Password_Protected")
+                dData.ChangeDocumentExtension(d.DocumentID, Data.dDocuments.ERR_Password_Protected)
             End If
         End If
         Return 1
