@@ -429,16 +429,15 @@ namespace Drarivan.ImagXpressSdk
 			}
 			set
 			{
-				int intValue = (int)value;
 				// The valid range is 1 to 100. For example, 0 or 101 is reported through
 				// HandleError as ErrorInvalidOption.
-				if (intValue < 1 || intValue > 100)
+				if (value < 1 || value > 100)
 				{
-					string message = string.Format(CultureInfo.CurrentUICulture, "Invalid percent: {0}, range is 1 to 100", new object[] {(int)intValue});
+					string message = string.Format(CultureInfo.CurrentUICulture, "Invalid percent: {0}, range is 1 to 100", new object[] {value});
 					ArgumentOutOfRangeException ex = new ArgumentOutOfRangeException(message);
 					ErrorHandler.HandleError(this, Result.ErrorInvalidOption, message, ex);
 				}
-				WorkerImports.IX_SetProgressPercent(_worker, intValue);
+				WorkerImports.IX_SetProgressPercent(_worker, value);
 			}
 		}
 		#endregion
