@@ -618,10 +618,10 @@ internal class ErrorHandler
                 // Codes with no case of their own are reported by their enum name through
                 // ToString. A value that is not a defined member shows up as its number.
                 default:
-                    string b = result.ToString();
+                    string resultName = result.ToString();
                     if (append)
                     {
-                        s = string.Format(System.Globalization.CultureInfo.CurrentUICulture, "General ImagXpress error: {0}\n", b);
+                        s = string.Format(System.Globalization.CultureInfo.CurrentUICulture, "General ImagXpress error: {0}\n", resultName);
                     }
                     break;
             }
