@@ -1470,7 +1470,7 @@ namespace Drarivan.ImagXpressSdk
 			// Request a Bitmap of the current image
 			Bitmap bmp = ToBitmap(false);
 
-			bool isSupported = false;
+			bool needsRgbCopy = false;
 			switch(bmp.PixelFormat)
 			{
 				case PixelFormat.Format16bppRgb555:
@@ -1478,7 +1478,7 @@ namespace Drarivan.ImagXpressSdk
 				case PixelFormat.Format4bppIndexed:
 				case PixelFormat.Format8bppIndexed:					
 				case PixelFormat.Format16bppGrayScale:
-					isSupported = true;
+					needsRgbCopy = true;
 					break;
 		
 			}
@@ -1486,7 +1486,7 @@ namespace Drarivan.ImagXpressSdk
 			// Graphics.FromImage does not accept indexed pixel formats. Bitmaps in the formats
 			// listed above are therefore redrawn into a 24 bpp copy at the image's resolution, and
 			// the drawing surface is taken from that copy.
-			if(isSupported)
+			if(needsRgbCopy)
 			{
 				// Create a new Bitmap with the desired pixel format
 				_currentGraphicsBitmap = new Bitmap(bmp.Width, bmp.Height, PixelFormat.Format24bppRgb);
@@ -1507,7 +1507,7 @@ namespace Drarivan.ImagXpressSdk
 			_currentGraphics = Graphics.FromImage(_currentGraphicsBitmap);
 
 
-			if(isSupported)
+			if(needsRgbCopy)
 			{
 				// Copy the source bitmap into the working Bitmap
 				_currentGraphics.DrawImage(bmp, new Point(0, 0));
