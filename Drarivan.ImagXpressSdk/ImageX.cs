@@ -2637,13 +2637,13 @@ namespace Drarivan.ImagXpressSdk
 					if (result == Result.ErrorNone)
 						_calsCol = new ImageCalsCollection();
 
-					string iptcId, iptcData;
+					string calsId, calsData;
 					while (result == Result.ErrorNone) 
 					{ 
-						result = WorkerImports.IX_CALSGetCurrentTag(_imagePointer, out iptcId, out iptcData); 
+						result = WorkerImports.IX_CALSGetCurrentTag(_imagePointer, out calsId, out calsData); 
 						if (result == Result.ErrorNone) 
 						{ 
-							_calsCol.Add(new ImageCalsTag(iptcId, iptcData)); 
+							_calsCol.Add(new ImageCalsTag(calsId, calsData)); 
 							result = WorkerImports.IX_CALSNextTag(_imagePointer); 
 						} 
 					} 
