@@ -1579,12 +1579,12 @@ namespace Drarivan.ImagXpressSdk
 		/// file format to use.</param>
 		public void Save(string filename)
 		{
-			SaveOptionsAnnotations SaveOptions = new SaveOptionsAnnotations();
-			SaveOptions.View = CurrentView;
+			SaveOptionsAnnotations saveOptions = new SaveOptionsAnnotations();
+			saveOptions.View = CurrentView;
 			// Pending metadata edits are pushed to the native image before saving so they are
 			// written into the file.
 			SetWorkerTags();
-			Result result = WorkerImports.IX_SaveFile(_imagePointer, filename, ref SaveOptions._data);
+			Result result = WorkerImports.IX_SaveFile(_imagePointer, filename, ref saveOptions._data);
 			if (result != Result.ErrorNone)
 				ErrorHandler.HandleError(this, result);
 			GC.KeepAlive(this);
@@ -1638,11 +1638,11 @@ namespace Drarivan.ImagXpressSdk
 		/// <remarks>This method uses the default GDI+ library RGB data compression for all file formats that support it</remarks>
 		public void SaveStream(Stream stream, ImageXFormat format)
 		{
-			SaveOptions SaveOptions = new SaveOptions();
-			SaveOptions.Format = format;
-			SaveOptions.Update();
-			SaveOptions.Validate();
-			SaveStream(stream, SaveOptions);
+			SaveOptions saveOptions = new SaveOptions();
+			saveOptions.Format = format;
+			saveOptions.Update();
+			saveOptions.Validate();
+			SaveStream(stream, saveOptions);
 			GC.KeepAlive(this);
 		}
 
