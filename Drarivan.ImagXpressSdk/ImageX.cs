@@ -512,7 +512,7 @@ namespace Drarivan.ImagXpressSdk
 			// A null palette is ignored.
 			set
 			{
-				ColorPalette pal = (ColorPalette) value;
+				ColorPalette pal = value;
 				if (pal != null)
 				{
 					int numPaletteEntries = 0;
@@ -1438,7 +1438,7 @@ namespace Drarivan.ImagXpressSdk
 			}
 			else
 			{
-				this.Resolution.Dimensions = (this.Resolution.Dimensions.Width != 0) ? new SizeF((float)this.Resolution.Dimensions.Width, (float)this.Resolution.Dimensions.Width) : new SizeF((float)this.Resolution.Dimensions.Height, (float)this.Resolution.Dimensions.Height);
+				this.Resolution.Dimensions = (this.Resolution.Dimensions.Width != 0) ? new SizeF(this.Resolution.Dimensions.Width, this.Resolution.Dimensions.Width) : new SizeF(this.Resolution.Dimensions.Height, this.Resolution.Dimensions.Height);
 
 				Resolution res = new Resolution(this.Resolution.Dimensions, this.Resolution.Units);
 				res.Units = GraphicsUnit.Inch;
@@ -2487,7 +2487,7 @@ namespace Drarivan.ImagXpressSdk
 						result = WorkerImports.IX_IPTCGetDataSet(_imagePointer, out iptcRecord, out iptcDataSet, out iptcDataSetLength, out iptcDataSetType, out iptcDataSetField); 
 						if (result == Result.ErrorNone) 
 						{ 
-							_iptcCol.Add(new ImageXIptcData(iptcRecord, iptcDataSet, (long) iptcDataSetLength, (long) iptcDataSetType, iptcDataSetField)); 
+							_iptcCol.Add(new ImageXIptcData(iptcRecord, iptcDataSet, iptcDataSetLength, iptcDataSetType, iptcDataSetField)); 
 							result = WorkerImports.IX_IPTCNextDataSet(_imagePointer); 
 						} 
 					} 
