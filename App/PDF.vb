@@ -1,5 +1,3 @@
-Imports Aspose.Words
-
 Public NotInheritable Class PDF
 
 #Region "Inits"
