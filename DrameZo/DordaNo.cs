@@ -92,7 +92,7 @@ namespace DrameZo
             oServer.UseDefaultCredentials = false;
             oServer.User = this.SSLemailSmtpUsername;
             oServer.Password = this.SSLemailSmtpPassword;
-            oServer.Port = System.Convert.ToInt32(this.SSLemailSmtpPort);
+            oServer.Port = this.SSLemailSmtpPort;
             oServer.ConnectType = SmtpConnectType.ConnectSSLAuto;
 
             try
