@@ -1426,8 +1426,7 @@ namespace Drarivan.ImagXpressSdk
 		/// <returns>A System.Drawing.Bitmap .NET object.</returns>
 		public Bitmap ToBitmap(bool release)
 		{
-			IntPtr hBitmap = IntPtr.Zero;
-			hBitmap = ToHbitmap(release);
+			IntPtr hBitmap = ToHbitmap(release);
 			Bitmap newBitmap = System.Drawing.Image.FromHbitmap(hBitmap);
 
 			// A resolution of zero in both directions leaves the Bitmap at its default resolution.

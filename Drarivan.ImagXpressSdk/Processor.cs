@@ -3037,8 +3037,7 @@ namespace Drarivan.ImagXpressSdk
             else
             {
                 Rectangle rect = new Rectangle(0, 0, Plane.Width, Plane.Height);
-                BitmapData imgdata = null;
-                imgdata = Plane.LockBits(rect, ImageLockMode.ReadWrite, Plane.PixelFormat);
+                BitmapData imgdata = Plane.LockBits(rect, ImageLockMode.ReadWrite, Plane.PixelFormat);
 
                 // On failure, the bits are unlocked before the error is reported, so the bitmap is
                 // released even if the handler throws.
