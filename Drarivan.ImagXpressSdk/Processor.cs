@@ -2430,7 +2430,7 @@ namespace Drarivan.ImagXpressSdk
             // equal-size checks above are what make the other buffers match.
             Rectangle rect = new Rectangle(0, 0, bitmap1.Width, bitmap1.Height);
             BitmapData imgdata1 = bitmap1.LockBits(rect, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
-            IntPtr Scan0 = imgdata1.Scan0;
+            IntPtr pPlane1 = imgdata1.Scan0;
             BitmapData imgdata2 = bitmap2.LockBits(rect, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
             IntPtr pPlane2 = imgdata2.Scan0;
             BitmapData imgdata3 = bitmap3.LockBits(rect, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
@@ -2444,7 +2444,7 @@ namespace Drarivan.ImagXpressSdk
 
             // On failure, the bits are unlocked before the error is reported, so the bitmaps are
             // released even if the handler throws.
-            if ((_error = WorkerImports.IX_ColorJoin(_image._imagePointer, ProcessorId, nJoinType, imgdata1.Width, imgdata1.Height, imgdata1.Stride, Scan0, pPlane2, pPlane3, pPlane4)) != Result.Success)
+            if ((_error = WorkerImports.IX_ColorJoin(_image._imagePointer, ProcessorId, nJoinType, imgdata1.Width, imgdata1.Height, imgdata1.Stride, pPlane1, pPlane2, pPlane3, pPlane4)) != Result.Success)
             {
                 bitmap1.UnlockBits(imgdata1);
                 bitmap2.UnlockBits(imgdata2);
