@@ -3057,12 +3057,12 @@ namespace Drarivan.ImagXpressSdk
             SafetyChecks();
             // The engine also returns a palette handle, which this overload frees because only the
             // plane handle is given to the caller.
-            IntPtr hdummyPlane;
+            IntPtr hPal;
 			
-            if ((_error = WorkerImports.IX_AlphaBitmapReturn(_image._imagePointer, ProcessorId, out hPlane, out hdummyPlane)) != Result.Success)
+            if ((_error = WorkerImports.IX_AlphaBitmapReturn(_image._imagePointer, ProcessorId, out hPlane, out hPal)) != Result.Success)
                 ErrorHandler.HandleError(this, _error);
 			
-            WorkerImports.IX_DisposeGDIResource(hdummyPlane);
+            WorkerImports.IX_DisposeGDIResource(hPal);
             GC.KeepAlive(this);  
       }
 
