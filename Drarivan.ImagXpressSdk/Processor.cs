@@ -791,9 +791,7 @@ namespace Drarivan.ImagXpressSdk
       {
          SafetyChecks();
 
-            // Result.Success is compared here through its numeric value 0; the other calls compare
-            // against the named member.
-            if ((_error = WorkerImports.IX_ReplaceColors(_image._imagePointer, ProcessorId, ColorTranslator.ToWin32(fromColor), ColorTranslator.ToWin32(toColor), ColorTranslator.ToWin32(replacementColor))) != 0)
+            if ((_error = WorkerImports.IX_ReplaceColors(_image._imagePointer, ProcessorId, ColorTranslator.ToWin32(fromColor), ColorTranslator.ToWin32(toColor), ColorTranslator.ToWin32(replacementColor))) != Result.Success)
             ErrorHandler.HandleError(this, _error);
             
             GC.KeepAlive(this);  
