@@ -1655,10 +1655,9 @@ namespace Drarivan.ImagXpressSdk
       {
          // This overload always uses SharpenFilter1.
          const SharpenFilter defaultFilter = SharpenFilter.SharpenFilter1;
-         // The intensity limit reuses DefaultProgressPercentValue, so the accepted range is 1 to
-         // 10. Changing the progress default changes this range too; the same holds for the other
-         // Sharpen, Soften and Unsharpen overloads.
-         const int maxIntensityVal = DefaultProgressPercentValue, minIntensityVal = 1;
+         // The accepted intensity range is 1 to 10; the same holds for the other Sharpen, Soften
+         // and Unsharpen overloads.
+         const int maxIntensityVal = 10, minIntensityVal = 1;
 
          SafetyChecks();
 
@@ -1676,7 +1675,7 @@ namespace Drarivan.ImagXpressSdk
 
       public void Sharpen(int intensity, SharpenFilter filter)
       {
-         const int maxIntensityVal = DefaultProgressPercentValue, minIntensityVal = 1;
+         const int maxIntensityVal = 10, minIntensityVal = 1;
 
          SafetyChecks();
 
@@ -1697,7 +1696,7 @@ namespace Drarivan.ImagXpressSdk
       {
          // This overload always uses SoftenFilter0.
          const SoftenFilter defaultFilter = SoftenFilter.SoftenFilter0;
-         const int maxIntensityVal = DefaultProgressPercentValue, minIntensityVal = 1;
+         const int maxIntensityVal = 10, minIntensityVal = 1;
 
          SafetyChecks();
 
@@ -1715,7 +1714,7 @@ namespace Drarivan.ImagXpressSdk
 
       public void Soften(int intensity, SoftenFilter filter)
       {
-         const int maxIntensityVal = DefaultProgressPercentValue, minIntensityVal = 1;
+         const int maxIntensityVal = 10, minIntensityVal = 1;
 
          SafetyChecks();
 
@@ -1816,7 +1815,7 @@ namespace Drarivan.ImagXpressSdk
       {
          // This overload always uses UnsharpenFilter1.
          const UnsharpenFilter defaultFilter = UnsharpenFilter.UnsharpenFilter1;
-         const int maxIntensityVal = DefaultProgressPercentValue, minIntensityVal = 1;
+         const int maxIntensityVal = 10, minIntensityVal = 1;
 
          SafetyChecks();
 
@@ -1833,7 +1832,7 @@ namespace Drarivan.ImagXpressSdk
       }
       public void Unsharpen(int intensity, UnsharpenFilter filter)
       {
-         const int maxIntensityVal = DefaultProgressPercentValue, minIntensityVal = 1;
+         const int maxIntensityVal = 10, minIntensityVal = 1;
 
          SafetyChecks();
 
