@@ -1,4 +1,4 @@
-// Stand-in for the native imaging engine behind part 001 (Drarivan.ImagXpressSdk): the bits of the
+// Stand-in for the native imaging engine behind Drarivan.ImagXpressSdk: the bits of the
 // file formats that libgdiplus leaves out. It writes no resolution into BMP, PNG or JPEG files and
 // knows no JPEG comments, so they are read and written here; IPTC data sets are kept in the
 // IPTC-NAA record layout (TIFF tag 33723).

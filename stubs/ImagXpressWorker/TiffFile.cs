@@ -1,4 +1,4 @@
-// Stand-in for the native imaging engine behind part 001 (Drarivan.ImagXpressSdk): its TIFF
+// Stand-in for the native imaging engine behind Drarivan.ImagXpressSdk: its TIFF
 // container. libgdiplus under Mono writes neither indexed nor multi-page TIFFs and keeps no tags,
 // so the stand-in reads, splices and writes TIFF pages itself: pages it wrote (uncompressed strips)
 // are decoded here, any other page is cut out into a one-page file for GDI+ to decode.

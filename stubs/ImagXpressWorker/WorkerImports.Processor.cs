@@ -1,4 +1,4 @@
-// Stand-in for the native imaging engine behind part 001 (Drarivan.ImagXpressSdk): its processors.
+// Stand-in for the native imaging engine behind Drarivan.ImagXpressSdk: its processors.
 // A processor keeps its settings (progress, area, region, contrast method, background colour,
 // palette) in a table keyed by the id handed out. What GDI+ does in a call or a short pass over the
 // pixels is done for real (Flip, Mirror, Rotate, Crop, Resize, Negate, Brightness, Contrast, Gamma,

@@ -1,4 +1,4 @@
-// Stand-in for the native imaging engine (the worker DLL) behind part 001 (Drarivan.ImagXpressSdk).
+// Stand-in for the native imaging engine (the worker DLL) behind Drarivan.ImagXpressSdk.
 // The engine can't be had, so this managed WorkerImports does its work on System.Drawing (GDI+,
 // libgdiplus under Mono): it keeps workspaces, image buffers and processors in tables keyed by the
 // handles it hands out; an image is a Bitmap. It loads and saves BMP, JPEG, PNG, GIF and TIFF
