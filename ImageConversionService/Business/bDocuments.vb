@@ -329,7 +329,7 @@ Public NotInheritable Class bDocuments
     ''' </summary>
     ''' <param name="d"></param>
     ''' <remarks></remarks>
-    Private Sub ConvertDocument(ByVal connectionstring As String, ByVal storeInDB As Boolean, ByVal d As Common.cDocument, ByRef result As Integer, ByVal deleteSourceFile As Boolean, ByVal debugMode As Boolean, ByVal debugPath As String, ByVal logfile As String, Optional storeAsPdf As Boolean = False)
+    Private Sub ConvertDocument(ByVal connectionstring As String, ByVal storeInDB As Boolean, ByVal d As Common.cDocument, ByRef result As Integer, ByVal deleteSourceFile As Boolean, ByVal debugMode As Boolean, ByVal debugPath As String, ByVal _log As String, Optional storeAsPdf As Boolean = False)
         Dim idOfNextDocument As Integer
         Dim whenSuccessDocumentID As Integer = 0
         Dim whenSuccessSourceTableID As Integer = 0
@@ -337,7 +337,6 @@ Public NotInheritable Class bDocuments
         Dim whenSuccessSourceTableName As String = String.Empty
         Dim tifCorruptionSuspected As Boolean = False
         Dim blank() As Byte = {}
-        Dim _log As String = logfile
         ' Captured before any step rewrites d.DocumentPath, so the later .pdf check and source
         ' delete use the path the run started with.
         Dim originalDocumentFullPath As String = d.DocumentFullPath
